@@ -247,14 +247,14 @@ Partial Public Class B3S030
 					Continue For
 				End If
 				tempMtx10 = GetItemSpecific(loItemLocation.MatrixUid)
-				If loItemLocation.BatchLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then
+				If loItemLocation.BatchLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then
 					dbdsBatch = GetDBDataSource(loItemLocation.BatchLocation.DbdsBatchUid)
 					dtBatch = Nothing
 				Else
 					dbdsBatch = Nothing
 					dtBatch = GetDataTable(loItemLocation.BatchLocation.DtBatchUid)
 				End If
-				If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then
+				If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then
 					dbdsBin = GetDBDataSource(loItemLocation.BinLocation.DbdsBinUid)
 					dtBin = Nothing
 				Else
@@ -532,14 +532,14 @@ Partial Public Class B3S030
 			Dim iNewRow As Integer
 			Dim tempNumPerMsr As Decimal
 			loDt_SqlBin = GetDataTable("B3_Sql")
-			If loItemLocation.BatchLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then
+			If loItemLocation.BatchLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then
 				dbdsBatch = GetDBDataSource(loItemLocation.BatchLocation.DbdsBatchUid)
 				dtBatch = Nothing
 			Else
 				dbdsBatch = Nothing
 				dtBatch = GetDataTable(loItemLocation.BatchLocation.DtBatchUid)
 			End If
-			If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then
+			If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then
 				dbdsBin = GetDBDataSource(loItemLocation.BinLocation.DbdsBinUid)
 				dtBin = Nothing
 			Else
@@ -634,7 +634,7 @@ Partial Public Class B3S030
 		' Does nothing when no BinAlloc column is registered.
 		If (loItemLocation IsNot Nothing) AndAlso (Not String.IsNullOrEmpty(loItemLocation.BinAllocColUid)) Then
 			tempMtx10 = GetItemSpecific(loItemLocation.MatrixUid)
-			If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then '依次读取库位数据分配库位
+			If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then '依次读取库位数据分配库位
 				dbdsBin = GetDBDataSource(loItemLocation.BinLocation.DbdsBinUid)
 				dtBin = Nothing
 			Else
@@ -800,14 +800,14 @@ Partial Public Class B3S030
 			Return
 		End If
 		tempMtx10 = GetItemSpecific(loItemLocation.MatrixUid)
-		If loItemLocation.BatchLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then '依次读取库位数据分配批次
+		If loItemLocation.BatchLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then '依次读取库位数据分配批次
 			dbdsBatch = GetDBDataSource(loItemLocation.BatchLocation.DbdsBatchUid)
 			dtBatch = Nothing
 		Else
 			dbdsBatch = Nothing
 			dtBatch = GetDataTable(loItemLocation.BatchLocation.DtBatchUid)
 		End If
-		If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then
+		If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then
 			dbdsBin = GetDBDataSource(loItemLocation.BinLocation.DbdsBinUid)
 			dtBin = Nothing
 		Else
@@ -969,7 +969,7 @@ Partial Public Class B3S030
 		Dim dbdsBin As boUIExt.DBDataSource        				'库位表io
 		Dim dtBin As boUIExt.DataTable
 
-		If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDS Then '依次读取库位数据，分配库位数据
+		If loItemLocation.BinLocation.DataSourceType = B3070.B3_DataSourceType.DBDataSource Then '依次读取库位数据，分配库位数据
 			dbdsBin = GetDBDataSource(loItemLocation.BinLocation.DbdsBinUid)
 			dtBin = Nothing
 		Else

@@ -592,7 +592,7 @@ Public NotInheritable Class B3S032
         End If
 
         'Get DbDsOrDt
-        If ioItemLocation.BatchLocation.DataSourceType = B3_DataSourceType.ds_DBDataSource Then
+        If ioItemLocation.BatchLocation.DataSourceType = B3_DataSourceType.DBDataSource Then
             ioDbds_Batch = ioForm_Father.DataSources.DBDataSources.Item(ioItemLocation.BatchLocation.DbdsBatchUid)
             ioDt_Batch = Nothing
         Else
@@ -600,7 +600,7 @@ Public NotInheritable Class B3S032
             ioDt_Batch = ioForm_Father.DataSources.DataTables.Item(ioItemLocation.BatchLocation.DtBatchUid)
         End If
 
-        If ioItemLocation.BinLocation.DataSourceType = B3_DataSourceType.ds_DBDataSource Then
+        If ioItemLocation.BinLocation.DataSourceType = B3_DataSourceType.DBDataSource Then
             ioDbds_Bin = ioForm_Father.DataSources.DBDataSources.Item(ioItemLocation.BinLocation.DbdsBinUid)
             ioDt_Bin = Nothing
         Else
