@@ -362,6 +362,7 @@ Public Class DataTable
 End Class
 
 Public Class DBFields
+    Implements IEnumerable(Of String)
     Private ReadOnly ioNames As List(Of String)
 
     Friend Sub New(ByVal loNames As List(Of String))
@@ -382,11 +383,13 @@ Public Class DBFields
         Return ioNames.FindIndex(Function(n) String.Equals(n, lsName, StringComparison.OrdinalIgnoreCase))
     End Function
 
-    Friend ReadOnly Property Names As List(Of String)
-        Get
-            Return ioNames
-        End Get
-    End Property
+    Public Function GetEnumerator() As IEnumerator(Of String) Implements IEnumerable(Of String).GetEnumerator
+        Return ioNames.GetEnumerator()
+    End Function
+
+    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return GetEnumerator()
+    End Function
 End Class
 
 ''' <summary>The records of one database table, held in memory; values are text.</summary>

@@ -1,0 +1,50 @@
+' The example's host on the demo data, for the tests: actions in, screen text out.
+Imports boUIExt
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class TestHost
+    Private ReadOnly ioOut As New IO.StringWriter
+    Public ReadOnly Property Host As Example.Host
+
+    Public Sub New()
+        Dim lsDir As String = AppContext.BaseDirectory
+        While Not IO.File.Exists(IO.Path.Combine(lsDir, "example", "demo.sql"))
+            lsDir = IO.Path.GetDirectoryName(lsDir)
+        End While
+        Host = New Example.Host(ioOut, IO.Path.Combine(lsDir, "example"))
+        Run("sql demo.sql")
+    End Sub
+
+    ''' <summary>Runs the actions and gives what they printed.</summary>
+    Public Function Run(ParamArray laLines() As String) As String
+        ioOut.GetStringBuilder().Clear()
+        For Each lsLine In laLines
+            Host.Run(lsLine)
+        Next
+        Return ioOut.ToString()
+    End Function
+
+    Public ReadOnly Property Form As Form
+        Get
+            Return Host.App.ActiveForm
+        End Get
+    End Property
+
+    Public Function Matrix(ByVal lsUid As String) As Matrix
+        Return CType(Form.Items.Item(lsUid).Specific, Matrix)
+    End Function
+
+    ''' <summary>The values of a matrix column, top to bottom.</summary>
+    Public Function Column(ByVal lsMatrix As String, ByVal lsColumn As String) As String()
+        Dim loMatrix As Matrix = Matrix(lsMatrix)
+        Return Enumerable.Range(1, loMatrix.VisualRowCount).Select(Function(r) loMatrix.GetValue(lsColumn, r)).ToArray()
+    End Function
+
+    ''' <summary>The records of a DBDataSource of the active form, as "field=value,..." text.</summary>
+    Public Function Records(ByVal lsTable As String, ParamArray laFields() As String) As String()
+        Dim loDbds As DBDataSource = Form.DataSources.DBDataSources.Item(lsTable)
+        Return Enumerable.Range(0, loDbds.Size).Select(Function(r) String.Join(",", laFields.Select(Function(f) loDbds.GetValue(f, r)))).ToArray()
+    End Function
+End Class
