@@ -35,10 +35,10 @@ Public Class B3DOC
     Private Sub Lines_On_RowAdd(ByVal BeforeAction As Boolean, ByVal FormUID As String, ByVal ItemUID As String, ByVal StartRow As Integer, ByVal RowCount As Integer, ByRef BubbleEvent As Boolean) Handles ioLines.On_RowAdd, ioLinesDt.On_RowAdd
         If BeforeAction Then Return
         Dim loMatrix As Matrix = GetItemSpecific(ItemUID)
-        Dim liMax As Integer = Enumerable.Range(1, loMatrix.VisualRowCount).Max(Function(r) Val(loMatrix.GetValue("LineId", r)))
+        Dim liMax As Integer = Enumerable.Range(1, loMatrix.VisualRowCount).Max(Function(r) Val(loMatrix.GetValue("LineNum", r)))
         For liRow As Integer = StartRow To StartRow + RowCount - 1
             liMax += 1
-            loMatrix.SetValue("LineId", liRow, liMax)
+            loMatrix.SetValue("LineNum", liRow, liMax)
         Next
         loMatrix.FlushToDataSource()
     End Sub

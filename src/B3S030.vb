@@ -881,7 +881,7 @@ Partial Public Class B3S030
 					Decimal.TryParse(tempMtx10.GetValue(loItemLocation.NumPerMsrColUid, liRowAct(i)), tempNumPerMsr)
 					ldBatchQty = ldBatchQty * IIf(tempNumPerMsr = 0, 1, tempNumPerMsr)
 				End If
-				Integer.TryParse(tempMtx10.GetValue("LineId", liRowAct(i)), tempRowId)
+				Integer.TryParse(tempMtx10.GetValue(loItemLocation.LineIdColUid, liRowAct(i)), tempRowId)
 
 				If liRowSelect.Count > 0 Then
 					' Greedy fill in row order. Example: a line needs 10 and the qualifying

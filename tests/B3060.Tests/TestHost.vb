@@ -7,13 +7,15 @@ Imports Xunit
 Public Class TestHost
     Private ReadOnly ioOut As New IO.StringWriter
     Public ReadOnly Property Host As Example.Host
+    Public ReadOnly Property ExampleDir As String
 
     Public Sub New()
         Dim lsDir As String = AppContext.BaseDirectory
         While Not IO.File.Exists(IO.Path.Combine(lsDir, "example", "demo.sql"))
             lsDir = IO.Path.GetDirectoryName(lsDir)
         End While
-        Host = New Example.Host(ioOut, IO.Path.Combine(lsDir, "example"))
+        ExampleDir = IO.Path.Combine(lsDir, "example")
+        Host = New Example.Host(ioOut, ExampleDir)
         Run("sql demo.sql")
     End Sub
 
@@ -24,6 +26,20 @@ Public Class TestHost
             Host.Run(lsLine)
         Next
         Return ioOut.ToString()
+    End Function
+
+    ''' <summary>Opens the example document, registers it (a file of example/reg) and types its lines, "ITEM WHS QTY" each.</summary>
+    Public Function OpenDocument(ByVal lsRegistration As String, ByVal lsMatrix As String, ParamArray laLines() As String) As String
+        Dim loActions As New List(Of String) From {"title 库存管理 - 分支 上海店", "open B3DOC"}
+        If lsRegistration <> "" Then loActions.Add("invoke B3_RegForBatchOrBin @reg/" & lsRegistration)
+        For i As Integer = 0 To laLines.Length - 1
+            If i > 0 Then loActions.Add("addrow " & lsMatrix)
+            Dim laWords As String() = laLines(i).Split(" "c)
+            loActions.Add("cell " & lsMatrix & " ItemCode " & (i + 1) & " " & laWords(0))
+            loActions.Add("cell " & lsMatrix & " WhsCode " & (i + 1) & " " & laWords(1))
+            loActions.Add("cell " & lsMatrix & " Quantity " & (i + 1) & " " & laWords(2))
+        Next
+        Return Run(loActions.ToArray())
     End Function
 
     Public ReadOnly Property Form As Form
