@@ -108,7 +108,7 @@ Public Class Host
 
     Private Sub ShowMatrix(ByVal lsUid As String, ByVal loMatrix As Matrix)
         Dim loCols As List(Of Column) = loMatrix.Columns.Where(Function(c) c.Visible).ToList()
-        ioOut.WriteLine("matrix " & lsUid & ": active row " & loMatrix.ActiveRow & ", selected " &
+        ioOut.WriteLine("matrix " & lsUid & " (form " & Form.UniqueID & ", " & Form.Mode.ToString().Split("_"c)(1).ToLower() & " mode): active row " & loMatrix.ActiveRow & ", selected " &
                         String.Join(",", Enumerable.Range(1, loMatrix.VisualRowCount).Where(Function(r) loMatrix.IsRowSelected(r))))
         Dim loRows = Enumerable.Range(1, loMatrix.VisualRowCount).Select(Function(r) {r.ToString()}.Concat(loCols.Select(Function(c) loMatrix.GetValue(c.UniqueID, r))))
         If loCols.Any(Function(c) c.ColumnSetting.SumType <> BoColumnSumType.st_None) Then

@@ -377,6 +377,7 @@ Public NotInheritable Class B3S033
                     If llItemLine.ToString = ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, Y) Then
                         lsItemCode = ioMtx_ItemDetail.GetValue(ioItemLocation.ItemCodeColUid, Y)
                         lsItemVer = ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, Y)
+                        lsItemVer = IIf(String.IsNullOrEmpty(lsItemVer), "0", lsItemVer)
                         lsLocCode = ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, Y)
                         ' A bin row whose item, version or warehouse no longer matches its
                         ' document line is stale. It is removed from the father's source, not only
@@ -497,6 +498,7 @@ Label_End_For:
                             & "<SelectQty>{6}</SelectQty><TotalObj>{7}</TotalObj>" _
                             & "<BaseType>{8}</BaseType><BaseEntry>{9}</BaseEntry><BaseLine>{10}</BaseLine></Row>" & vbCrLf
         Dim lsItemCode As String
+        Dim lsItemVer As String
         Dim lcNumPtMsr As Decimal
         Dim liBaseEntry As Integer
         Dim liBaseLine As Integer
@@ -506,6 +508,8 @@ Label_End_For:
             If String.IsNullOrEmpty(lsItemCode) Then Continue For
 
             Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, X), llItemLine)
+            lsItemVer = ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X)
+            lsItemVer = IIf(String.IsNullOrEmpty(lsItemVer), "0", lsItemVer)
 
             If ioItemLocation.BinLocation.ObjType = B3070.B3_SnBObjType.Batch Then
                 lsDistNumber = ioMtx_ItemDetail.GetValue(ioItemLocation.DistNumberColUid, X)
@@ -557,7 +561,7 @@ Label_End_For:
             End If
 
             lsXmlRowDataStr &= String.Format(lsXmlRowTmp, llItemLine.ToString(), ioMtx_ItemDetail.GetValue(ioItemLocation.ItemCodeColUid, X),
-                                             ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X), ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, X),
+                                             lsItemVer, ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, X),
                                              lsDistNumber, lcQty.ToString, lcTotalQty.ToString, liTotalObj, lsBaseType, liBaseEntry.ToString, liBaseLine.ToString)
         Next
 

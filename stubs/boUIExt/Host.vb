@@ -654,6 +654,7 @@ Public Class Form
             Return
         End If
         Fire(New ItemEvent(UniqueID, BoEventTypes.et_VALIDATE, lsItemUid, lbChanged:=lsOld <> lsValue).After(), Nothing)
+        If lsOld <> lsValue Then Edited()
     End Sub
 
     ''' <summary>Presses Enter in an edit text.</summary>
@@ -672,6 +673,7 @@ Public Class Form
             Return
         End If
         If Not Run(New ItemEvent(UniqueID, BoEventTypes.et_COMBO_SELECT, lsItemUid), Nothing, Sub() loCombo.Choose(lsValue)) Then Return
+        If TypeOf loItem.Specific Is ComboBox Then Edited()
         If TypeOf loItem.Specific Is ButtonCombo AndAlso CType(loItem.Specific, ButtonCombo).PressAfterSelected Then Press(loItem)
     End Sub
 
@@ -679,6 +681,11 @@ Public Class Form
         App.Forms.Remove(Me)
         If App.ActiveForm Is Me Then App.ActiveForm = If(Father IsNot Nothing AndAlso App.Forms.IsOpen(Father), Father, App.Forms.Last())
         App.Note("form " & UniqueID & " closed")
+    End Sub
+
+    ''' <summary>A user's change to a document in OK mode puts it in Update mode.</summary>
+    Friend Sub Edited()
+        If Mode = BoFormMode.fm_OK_MODE AndAlso BusinessObject.ObjectType <> BoObjectType.NONE Then Mode = BoFormMode.fm_UPDATE_MODE
     End Sub
 
     Friend Function Editable(ByVal loItem As Item) As Boolean

@@ -454,8 +454,11 @@ Public Class Matrix
         Dim liChar As Integer = If(lsValue = "", 0, AscW(lsValue.Last()))
         Dim loValidate As New ItemEvent(Form.UniqueID, BoEventTypes.et_VALIDATE, Item.UniqueID, lsColUid, liRow, 0, BoModifiersType.mt_None, lsOld <> lsValue)
         If Form.Run(New ItemEvent(Form.UniqueID, BoEventTypes.et_KEY_DOWN, Item.UniqueID, lsColUid, liRow, liChar), Handle(BoEventTypes.et_KEY_DOWN)) AndAlso
-           Form.Run(loValidate, Handle(BoEventTypes.et_VALIDATE)) Then Return
-        If liRow <= VisualRowCount Then SetValue(lsColUid, liRow, lsOld)
+           Form.Run(loValidate, Handle(BoEventTypes.et_VALIDATE)) Then
+            If lsOld <> lsValue Then Form.Edited()
+        ElseIf liRow <= VisualRowCount Then
+            SetValue(lsColUid, liRow, lsOld)
+        End If
     End Sub
 
     ''' <summary>Chooses an object in the column's choose-from-list by the value of its alias field.</summary>
@@ -471,7 +474,10 @@ Public Class Matrix
         Dim pVal As New ChooseFromListEvent(Form.UniqueID, Item.UniqueID, lsColUid, liRow) With {.AffectsRowCount = loFound.Rows.Count}
         If Not Form.Fire(pVal, Handle(BoEventTypes.et_CHOOSE_FROM_LIST)) Then Return
         If loFound.Rows.Count = 0 Then Form.App.Note("nothing to choose with " & loColumn.ChooseFromListAlias & " = " & lsValue)
-        If loFound.Rows.Count > 0 Then SetValue(lsColUid, liRow, loFound.Str(loColumn.ChooseFromListAlias, 0))
+        If loFound.Rows.Count > 0 Then
+            SetValue(lsColUid, liRow, loFound.Str(loColumn.ChooseFromListAlias, 0))
+            Form.Edited()
+        End If
         Dim loAfter As ChooseFromListEvent = CType(pVal.After(), ChooseFromListEvent)
         loAfter.SelectedObjects = If(loFound.Rows.Count > 0, loFound, Nothing)
         Form.Fire(loAfter, Handle(BoEventTypes.et_CHOOSE_FROM_LIST))
@@ -479,7 +485,9 @@ Public Class Matrix
 
     ''' <summary>The user adds a row at the end.</summary>
     Public Sub AddRowByUser()
-        If Form.Editable(Item) Then AddRow(1, VisualRowCount)
+        If Not Form.Editable(Item) Then Return
+        AddRow(1, VisualRowCount)
+        Form.Edited()
     End Sub
 
     ''' <summary>The user deletes a row, where the matrix allows it, raising On_RowDelete.</summary>
