@@ -98,6 +98,8 @@ Public Class Host
             ioOut.WriteLine("DataTable " & lsName & ":")
             Table(loDt.Columns.Select(Function(c) c.Name), Enumerable.Range(0, loDt.Rows.Count).Select(
                 Function(r) Enumerable.Range(0, loDt.Columns.Count).Select(Function(c) Text(loDt.GetValue(c, r)))))
+        ElseIf Not Form.DataSources.DBDataSources.Any(Function(d) d.TableName = lsName) Then
+            ioOut.WriteLine("error: the form has no item, DataTable or DBDataSource " & lsName)
         Else
             Dim loDbds As DBDataSource = Form.DataSources.DBDataSources.Item(lsName)
             ioOut.WriteLine("DBDataSource " & lsName & ":")

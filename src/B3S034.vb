@@ -64,7 +64,7 @@ Public NotInheritable Class B3S034
 
             ioBtn_AutoAlloc.ValidValues.Add("1", "分配库位")
             ioBtn_AutoAlloc.ValidValues.Add("2", "批量分配库位")
-            ioBtn_AutoAlloc.Select("2", BoSearchKey.psk_Index)
+            ioBtn_AutoAlloc.Select("2", BoSearchKey.psk_ByValue)
             ' Choosing an entry fires the pressed event at once, so selection alone starts
             ' allocation.
             ioBtn_AutoAlloc.PressAfterSelected = True
@@ -105,9 +105,9 @@ Public NotInheritable Class B3S034
         If pVal.BeforeAction = False Then
 
 
-            ' The caption is compared with the value keys added at form creation: "1" for the
+            ' The chosen entry's value is one of the keys added at form creation: "1" for the
             ' active row, "2" for all rows.
-            Select Case ioBtn_AutoAlloc.Caption
+            Select Case ioBtn_AutoAlloc.Selected.Value
                 Case "1"
                     Dim liActiveRow As Integer = ioMtx_10.ActiveRow
                     Dim liItemLine As Integer
@@ -262,6 +262,8 @@ Public NotInheritable Class B3S034
                 If liItemActiveRow > 0 Then
                     ioDt_SelectBin.Rows.Offset = pVal.Row - 1
                     ioMtx_20.GetLineData(pVal.Row)
+                    ' The list fills in the bin code; its entry comes with the chosen bin.
+                    ioDt_SelectBin.SetValue("BinEntry", pVal.SelectedObjects.GetValue("AbsEntry", 0))
 
                     Decimal.TryParse(ioDt_SelectBin.GetValueStr("Quantity"), ldOldQty)
 
@@ -338,7 +340,7 @@ Public NotInheritable Class B3S034
 
 
     Private Sub ioMtx_20_On_Validate(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioMtx_20.On_Validate
-        If pVal.BeforeAction = False AndAlso pVal.ItemChanged = True AndAlso pVal.ColUID = "Quantity" Then
+        If pVal.BeforeAction = True AndAlso pVal.ItemChanged = True AndAlso pVal.ColUID = "Quantity" Then
             If pVal.Row > 0 Then
                 Dim ldCurrQty As Decimal
                 Dim ldOpenQty As Decimal
@@ -471,6 +473,7 @@ Public NotInheritable Class B3S034
                     If (llItemLine.ToString() = ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, llDetailIdx)) Then
                         lsItemCode = ioMtx_ItemDetail.GetValue(ioItemLocation.ItemCodeColUid, llDetailIdx)
                         lsItemVer = ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, llDetailIdx)
+                        lsItemVer = IIf(String.IsNullOrEmpty(lsItemVer), "0", lsItemVer)
                         lsLocCode = ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, llDetailIdx)
 
                         If String.IsNullOrEmpty(ioItemLocation.BinLocation.ItemCodeColUid) = False Then
@@ -681,7 +684,7 @@ Public NotInheritable Class B3S034
                      lsUpdRowTemplate, _
                      llItemLine.ToString(), _
                      ioMtx_ItemDetail.GetValue(ioItemLocation.ItemCodeColUid, X), _
-                     ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X), _
+                     IIf(String.IsNullOrEmpty(ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X)), "0", ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X)), _
                      ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, X), _
                      lsDistNumber, _
                      ldBomQty.ToString(), _
@@ -797,7 +800,7 @@ Public NotInheritable Class B3S034
         If llMtx10Row <= 0 Then
             llMtx10Row = 1
         Else
-            Integer.TryParse(ioMtx_ItemDetail.GetValue("LineId", llMtx10Row), llItemLine)
+            Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, llMtx10Row), llItemLine)
             If ioItemLocation.BinLocation.ObjType = B3_SnBObjType.Batch Then
                 lsDistNum = ioMtx_ItemDetail.GetValue(ioItemLocation.DistNumberColUid, llMtx10Row)
             Else
