@@ -179,6 +179,10 @@ Partial Public Class B3S030
 				loFCP.FormType() = "B3S034"
 			Case B3070.B3_FormOpType.SALES_DELIV_MATR_BTCH_BIN                      '销售交货,物料管批次和库位
 				loFCP.FormType() = "B3S034"
+			Case B3070.B3_FormOpType.EditBin                                        '批次选择窗口的已选批次（库存中的批次）
+				loFCP.FormType() = "B3S033"
+			Case B3070.B3_FormOpType.NewBin, B3070.B3_FormOpType.IB                 '新建批次的库位分配
+				loFCP.FormType() = "B3S034"
 		End Select
 		loFCP.Modal = True
 		loFCP.Params.Add("ItemLocation", loItemLocation, boUIExt.BoParamPermission.bpp_Modifiable)

@@ -940,7 +940,7 @@ GoNext_Batch:
 
         If lsColor = B3_SnBObjType.Batch Then
           Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.QuantityColUid, liRow), ldcQty)
-          Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.Quantity2ColUid, liRow), ldcQuantity2)
+          If String.IsNullOrEmpty(ioItemLocation.BatchLocation.Quantity2ColUid) = False Then Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.Quantity2ColUid, liRow), ldcQuantity2)
           Integer.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ItemLineColUid, liRow), liItemLine)
           lsDistNumber = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.DistNumberColUid, liRow)
 

@@ -177,11 +177,11 @@ Public NotInheritable Class B3S033
             If DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin) = 1 AndAlso String.IsNullOrEmpty(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.BinCodeUid, 0)) Then
                 DbDtMethods.Clear(ioDbds_Bin, ioDt_Bin)
             Else
-                ' Otherwise only rows of this object type are removed, and in Add and Cancel modes
-                ' only those of the father's active line. The rows are then rebuilt from
-                ' ioDt_BinResult.
+                ' Otherwise only rows of this object type are removed, and in Add and Cancel modes,
+                ' and for the picked batches of one line (EditBin), only those of the father's active
+                ' line. The rows are then rebuilt from ioDt_BinResult.
                 Dim lsWhere As String = String.Format("[{0}]=""{1}""", ioItemLocation.BinLocation.ObjTypeColUid, ioItemLocation.BinLocation.ObjType)
-                If ioItemLocation.FormOpType = B3070.B3_FormOpType.Add OrElse ioItemLocation.FormOpType = B3070.B3_FormOpType.Cancel Then
+                If ioItemLocation.FormOpType = B3070.B3_FormOpType.Add OrElse ioItemLocation.FormOpType = B3070.B3_FormOpType.Cancel OrElse ioItemLocation.FormOpType = B3070.B3_FormOpType.EditBin Then
                     lsWhere &= String.Format(" and [{0}]={1}", ioItemLocation.BinLocation.ItemLineColUid, ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, ioMtx_ItemDetail.ActiveRow))
                 End If
                 DbDtMethods.RemoveRecords(ioDbds_Bin, ioDt_Bin, lsWhere)

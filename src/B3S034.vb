@@ -184,9 +184,11 @@ Public NotInheritable Class B3S034
                     DbDtMethods.Clear(ioDbds_Bin, ioDt_Bin)
                 Else
                     lsRowFillter = String.Format("[{0}]=""{1}""", ioItemLocation.BinLocation.ObjTypeColUid, ioItemLocation.BinLocation.ObjType)
-                    ' For Create and Update, removal is further limited to the item line in the
-                    ' first row of Mtx_10. Rows of other item lines stay in the bin source.
-                    If ioItemLocation.FormOpType = B3_FormOpType.Create OrElse ioItemLocation.FormOpType = B3_FormOpType.Update Then
+                    ' For Create and Update, and for the new batches of one line (NewBin, IB),
+                    ' removal is further limited to the item line in the first row of Mtx_10. Rows
+                    ' of other item lines stay in the bin source.
+                    If ioItemLocation.FormOpType = B3_FormOpType.Create OrElse ioItemLocation.FormOpType = B3_FormOpType.Update _
+                        OrElse ioItemLocation.FormOpType = B3_FormOpType.NewBin OrElse ioItemLocation.FormOpType = B3_FormOpType.IB Then
                         lsRowFillter = lsRowFillter & String.Format(" and [{0}]={1}", ioItemLocation.BinLocation.ItemLineColUid, ioMtx_10.GetValue("ItemLine", 1))
                     End If
 
