@@ -132,6 +132,8 @@ Partial Public Class B3S030
 					loFCP.FormType() = "B3S031"
 				Case B3070.B3_FormOpType.MATR_SN_BTCH_BIN               '库存分布表,物料管序列号批次和库位
 					loFCP.FormType() = "B3S031"
+				Case B3070.B3_FormOpType.NewBtchBin                     '新批次（如退货），批次选择窗口可创建批次
+					loFCP.FormType() = "B3S031"
 				Case B3070.B3_FormOpType.INV_GOODS_RECP_MATR_BTCH_BIN	'入库,物料管批次库位
 					loFCP.FormType() = "B3S032"
 				Case B3070.B3_FormOpType.INV_GOODS_RECP_MATR_SN_BTCH_BIN	'入库,物料管序列号批次库位

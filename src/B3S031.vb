@@ -292,6 +292,9 @@ Public NotInheritable Class B3S031
       Dim loItemLocation As New ItemLocation
       Dim loForm As Form
 
+      ' The shown picks go to BtchResult first: the creation form reads and rewrites it.
+      SaveSelectedBatch(ioMtx_10.ActiveRow)
+
       Dim loFormCreationParams As FormCreationParams
 
       loItemLocation.RegKey = MyForm.UniqueID

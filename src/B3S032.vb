@@ -270,6 +270,9 @@ Public NotInheritable Class B3S032
                 Next
             End If
 
+            ' The father shows its batches again before the bins are written and its BinAlloc refreshed.
+            ioForm_Father.InvokeMethod("B3_RefreshBtchResult", Nothing)
+
             '2.2 更新Bin分配
             If ioItemLocation.BinLocation IsNot Nothing Then
                 ' As with batches, a single row with an empty BinCode is the placeholder row
@@ -318,8 +321,6 @@ Public NotInheritable Class B3S032
                     ioForm_Father.InvokeMethod("B3_RefreshBinAlloc", New Object() {ioItemLocation.RegKey})
                 End If
             End If
-
-            ioForm_Father.InvokeMethod("B3_RefreshBtchResult", Nothing)
 
             ' Only OK mode is moved to Update, so the father must be saved to keep the result.
             ' Add mode is left untouched.
@@ -422,9 +423,9 @@ Public NotInheritable Class B3S032
                     Decimal.TryParse(ioDt_ItemDetail.GetValueStr("OpenQty"), lnOpenQty)
                     ioDt_NewBatch.SetValue("Quantity", lnOpenQty.ToString)
                     ioMtx_20.SetLineData(pVal.Row)
-
-                    RefreshItemQty(liHeadRow)
                 End If
+                ' The totals count rows with a batch number, so they follow a quantity typed first too.
+                RefreshItemQty(liHeadRow)
 
                 Decimal.TryParse(ioMtx_10.GetValue("OpenQty", ioMtx_10.ActiveRow), lnOpenQty)
 
@@ -742,7 +743,7 @@ Public NotInheritable Class B3S032
                         If Not String.IsNullOrEmpty(ioItemLocation.BatchLocation.ItemCodeColUid) Then
                             If lsItemCode <> DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ItemCodeColUid, liIndex) OrElse
                                lsItemVer <> DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ItemVerColUid, liIndex) OrElse
-                               ioMtx_ItemDetail.GetValue(ioItemLocation.FromLocCodeColUid, liRow) <> DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.LocCodeColUid, liIndex) Then
+                               ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, liRow) <> DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.LocCodeColUid, liIndex) Then
                                 DbDtMethods.RemoveRecord(ioDbds_Batch, ioDt_Batch, liIndex)
                                 '查找下一个物料行
                                 Continue For
@@ -1212,6 +1213,9 @@ Public NotInheritable Class B3S032
         Dim lbInDate As Boolean = False
         Dim lsInDate As String
 
+        ' The batches typed on the shown line count as created too.
+        SaveCreatedBatch(ioMtx_10.ActiveRow)
+
         ' Existing batches are replaced only after the user confirms. Declining throws an
         ' empty UIException, which aborts the action before anything is cleared.
         If ioDt_BtchResult.Rows.Count > 0 AndAlso
@@ -1293,7 +1297,7 @@ Public NotInheritable Class B3S032
         LoadCreatedBatch(liRow)
 
         ' The bin view is refreshed once after all lines are processed.
-        MyForm.InvokeMethod("B3_RefreshBinAlloc", New Object() {MyForm.TypeEx})
+        MyForm.InvokeMethod("B3_RefreshBinAlloc", New Object() {MyForm.UniqueID})
     End Sub
 
     Private Sub AutoSelectRowMtx10()
@@ -1431,7 +1435,7 @@ Public NotInheritable Class B3S032
         End If
 
         '当行对应的物料管理第二单位时, 显示第二单位
-        If ioMtx_10.GetValue("EnableUom2", ioMtx_10.ActiveRow) = "Y" Then
+        If ioMtx_10.ActiveRow > 0 AndAlso ioMtx_10.GetValue("EnableUom2", ioMtx_10.ActiveRow) = "Y" Then
             ioMtx_20.Columns("Quantity2").Visible = True
         Else
             ioMtx_20.Columns("Quantity2").Visible = False

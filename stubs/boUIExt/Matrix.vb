@@ -101,7 +101,7 @@ Public Class Columns
 
     Default Public ReadOnly Property Item(ByVal index As Object) As Column
         Get
-            Dim loColumn As Column = If(TypeOf index Is String, ioList.FirstOrDefault(Function(c) c.UniqueID = CStr(index)), ioList.ElementAtOrDefault(CInt(index)))
+            Dim loColumn As Column = If(TypeOf index Is String OrElse index Is Nothing, ioList.FirstOrDefault(Function(c) c.UniqueID = CStr(index)), ioList.ElementAtOrDefault(CInt(index)))
             If loColumn Is Nothing Then Throw New Exception("The matrix has no column " & CStr(index))
             Return loColumn
         End Get
