@@ -45,11 +45,9 @@ Public Class Button
     Implements IPressable
     Public Event On_Pressed(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean)
     Public ReadOnly Property Item As Item
-    Public Property Caption As String
 
-    Friend Sub New(ByVal loItem As Item, ByVal lsCaption As String)
+    Friend Sub New(ByVal loItem As Item)
         Item = loItem
-        Caption = lsCaption
     End Sub
 
     Friend Sub FirePressed(ByVal pVal As ItemEvent, ByRef lbBubble As Boolean) Implements IPressable.FirePressed
@@ -68,32 +66,25 @@ Public Class ValidValue
 End Class
 
 Public Class ValidValues
-    Implements IEnumerable(Of ValidValue)
-    Private ReadOnly ioList As New List(Of ValidValue)
+    Inherits HostList(Of ValidValue)
 
     Public Sub Add(ByVal lsValue As String, ByVal lsDescription As String)
-        ioList.Add(New ValidValue(lsValue, lsDescription))
+        List.Add(New ValidValue(lsValue, lsDescription))
     End Sub
 
     Public Sub Clear(Optional ByVal lbUnused As Boolean = False)
-        ioList.Clear()
+        List.Clear()
     End Sub
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return ioList.Count
-        End Get
-    End Property
 
     Default Public ReadOnly Property Item(ByVal liIndex As Integer) As ValidValue
         Get
-            If liIndex < 0 OrElse liIndex >= ioList.Count Then Throw New ArgumentOutOfRangeException(NameOf(liIndex), "No valid value at index " & liIndex)
-            Return ioList(liIndex)
+            If liIndex < 0 OrElse liIndex >= List.Count Then Throw New ArgumentOutOfRangeException(NameOf(liIndex), "No valid value at index " & liIndex)
+            Return List(liIndex)
         End Get
     End Property
 
     Friend Function Find(ByVal lsValue As String) As ValidValue
-        Return ioList.FirstOrDefault(Function(v) v.Value = lsValue)
+        Return List.FirstOrDefault(Function(v) v.Value = lsValue)
     End Function
 
     ''' <summary>The valid value of a Select call: by index or by value.</summary>
@@ -103,36 +94,20 @@ Public Class ValidValues
         If loFound Is Nothing Then Throw New ArgumentException("No valid value " & CStr(loValue))
         Return loFound
     End Function
-
-    Public Function GetEnumerator() As IEnumerator(Of ValidValue) Implements IEnumerable(Of ValidValue).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
-    End Function
 End Class
 
-''' <summary>A button with a drop-down: picking an entry shows it as the caption.</summary>
+''' <summary>A button with a drop-down of entries.</summary>
 Public Class ButtonCombo
     Implements IPressable, IChoosable
-    Private ReadOnly isCaption As String
     Public Event On_Pressed(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean)
     Public ReadOnly Property Item As Item
     Public ReadOnly Property ValidValues As New ValidValues
     Public Property PressAfterSelected As Boolean
     Public ReadOnly Property Selected As ValidValue
 
-    Friend Sub New(ByVal loItem As Item, ByVal lsCaption As String)
+    Friend Sub New(ByVal loItem As Item)
         Item = loItem
-        isCaption = lsCaption
     End Sub
-
-    Public ReadOnly Property Caption As String
-        Get
-            Return If(Selected Is Nothing, isCaption, Selected.Description)
-        End Get
-    End Property
 
     Public Sub [Select](ByVal loValue As Object, ByVal liKey As BoSearchKey)
         _Selected = ValidValues.Pick(loValue, liKey)
@@ -220,10 +195,8 @@ End Class
 
 Public Class StaticText
     Public ReadOnly Property Item As Item
-    Public Property Caption As String
 
-    Friend Sub New(ByVal loItem As Item, ByVal lsCaption As String)
+    Friend Sub New(ByVal loItem As Item)
         Item = loItem
-        Caption = lsCaption
     End Sub
 End Class

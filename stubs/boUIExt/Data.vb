@@ -122,8 +122,7 @@ Public Class DataColumn
 End Class
 
 Public Class DataColumns
-    Implements IEnumerable(Of DataColumn)
-    Private ReadOnly ioList As New List(Of DataColumn)
+    Inherits HostList(Of DataColumn)
     Private ReadOnly ioTable As DataTable
 
     Friend Sub New(ByVal loTable As DataTable)
@@ -132,13 +131,13 @@ Public Class DataColumns
 
     Public ReadOnly Property Count As Integer
         Get
-            Return ioList.Count
+            Return List.Count
         End Get
     End Property
 
     Default Public ReadOnly Property Item(ByVal index As Object) As DataColumn
         Get
-            Return ioList(ioTable.ColIndex(index))
+            Return List(ioTable.ColIndex(index))
         End Get
     End Property
 
@@ -147,30 +146,22 @@ Public Class DataColumns
     End Function
 
     Friend Function Find(ByVal lsName As String) As Integer
-        Return ioList.FindIndex(Function(c) String.Equals(c.Name, lsName, StringComparison.OrdinalIgnoreCase))
+        Return List.FindIndex(Function(c) String.Equals(c.Name, lsName, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Friend Sub Add(ByVal lsName As String, ByVal liType As DataTable.ColType)
-        ioList.Add(New DataColumn(lsName, liType))
+        List.Add(New DataColumn(lsName, liType))
         For i As Integer = 0 To ioTable.Data.Count - 1
             Dim laRow As Object() = ioTable.Data(i)
-            ReDim Preserve laRow(ioList.Count - 1)
-            laRow(ioList.Count - 1) = DataTable.ToType(Nothing, liType)
+            ReDim Preserve laRow(List.Count - 1)
+            laRow(List.Count - 1) = DataTable.ToType(Nothing, liType)
             ioTable.Data(i) = laRow
         Next
     End Sub
 
     Friend Sub Clear()
-        ioList.Clear()
+        List.Clear()
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator(Of DataColumn) Implements IEnumerable(Of DataColumn).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
-    End Function
 End Class
 
 Public Class DataRows
@@ -362,16 +353,15 @@ Public Class DataTable
 End Class
 
 Public Class DBFields
-    Implements IEnumerable(Of String)
-    Private ReadOnly ioNames As List(Of String)
+    Inherits HostList(Of String)
 
     Friend Sub New(ByVal loNames As List(Of String))
-        ioNames = loNames
+        List.AddRange(loNames)
     End Sub
 
     Public ReadOnly Property Count As Integer
         Get
-            Return ioNames.Count
+            Return List.Count
         End Get
     End Property
 
@@ -380,15 +370,7 @@ Public Class DBFields
     End Function
 
     Friend Function Find(ByVal lsName As String) As Integer
-        Return ioNames.FindIndex(Function(n) String.Equals(n, lsName, StringComparison.OrdinalIgnoreCase))
-    End Function
-
-    Public Function GetEnumerator() As IEnumerator(Of String) Implements IEnumerable(Of String).GetEnumerator
-        Return ioNames.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
+        Return List.FindIndex(Function(n) String.Equals(n, lsName, StringComparison.OrdinalIgnoreCase))
     End Function
 End Class
 

@@ -24,8 +24,6 @@ Public Class Application
     Public ReadOnly Property Forms As Forms
     ''' <summary>Where the host shows what the user would see.</summary>
     Public Property Out As IO.TextWriter = Console.Out
-    ''' <summary>Every status bar message, in order.</summary>
-    Public ReadOnly Property StatusBar As New List(Of String)
     ''' <summary>The user's answers to the next message boxes; without one the default button is taken.</summary>
     Public ReadOnly Property Answers As New Queue(Of Integer)
     Public Property ActiveForm As Form
@@ -53,7 +51,6 @@ Public Class Application
     End Function
 
     Friend Sub Status(ByVal lsMessage As String, ByVal liType As BoStatusBarMessageType)
-        StatusBar.Add(lsMessage)
         Out.WriteLine("status " & liType.ToString().Substring(4).ToLower() & ": " & lsMessage)
     End Sub
 
@@ -136,9 +133,8 @@ Public Class FormCreationParams
 End Class
 
 Public Class Forms
-    Implements IEnumerable(Of Form)
+    Inherits HostList(Of Form)
     Private ReadOnly ioApp As Application
-    Private ReadOnly ioList As New List(Of Form)
     Private iiCount As Integer
 
     Friend Sub New(ByVal loApp As Application)
@@ -147,7 +143,7 @@ Public Class Forms
 
     Default Public ReadOnly Property Item(ByVal lsUid As String) As Form
         Get
-            Dim loForm As Form = ioList.FirstOrDefault(Function(f) f.UniqueID = lsUid)
+            Dim loForm As Form = List.FirstOrDefault(Function(f) f.UniqueID = lsUid)
             If loForm Is Nothing Then Throw New Exception("Form " & lsUid & " is not open")
             Return loForm
         End Get
@@ -155,7 +151,7 @@ Public Class Forms
 
     ''' <summary>The liCount-th open form of a type.</summary>
     Public Function GetForm(ByVal lsType As String, ByVal liCount As Integer) As Form
-        Return ioList.Where(Function(f) f.TypeEx = lsType).ElementAt(liCount - 1)
+        Return List.Where(Function(f) f.TypeEx = lsType).ElementAt(liCount - 1)
     End Function
 
     ''' <summary>
@@ -177,9 +173,9 @@ Public Class Forms
             If Not lbBubble Then Throw New UIException("")
         Next
         iiCount += 1
-        loForm.Load(loFcp.XmlData, loFcp.UniqueID, Function(u) u IsNot Nothing AndAlso Not ioList.Any(Function(f) f.UniqueID = u), "F_" & iiCount)
+        loForm.Load(loFcp.XmlData, loFcp.UniqueID, Function(u) u IsNot Nothing AndAlso Not List.Any(Function(f) f.UniqueID = u), "F_" & iiCount)
         Dim loPrevious As Form = ioApp.ActiveForm
-        ioList.Add(loForm)
+        List.Add(loForm)
         ioApp.ActiveForm = loForm
         Try
             For Each loExt In loForm.Exts
@@ -187,7 +183,7 @@ Public Class Forms
                 loExt.FireCreate(False, loFcp, lbBubble)
             Next
         Catch
-            ioList.Remove(loForm)
+            List.Remove(loForm)
             ioApp.ActiveForm = loPrevious
             Throw
         End Try
@@ -197,19 +193,11 @@ Public Class Forms
     End Function
 
     Friend Sub Remove(ByVal loForm As Form)
-        ioList.Remove(loForm)
+        List.Remove(loForm)
     End Sub
 
     Friend Function IsOpen(ByVal loForm As Form) As Boolean
-        Return ioList.Contains(loForm)
-    End Function
-
-    Public Function GetEnumerator() As IEnumerator(Of Form) Implements IEnumerable(Of Form).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
+        Return List.Contains(loForm)
     End Function
 End Class
 
@@ -235,33 +223,23 @@ Public Class UserDataSources
 End Class
 
 Public Class DBDataSources
-    Implements IEnumerable(Of DBDataSource)
-    Private ReadOnly ioList As New List(Of DBDataSource)
+    Inherits HostList(Of DBDataSource)
 
     Default Public ReadOnly Property Item(ByVal lsTable As String) As DBDataSource
         Get
-            Dim loDbds As DBDataSource = ioList.FirstOrDefault(Function(d) String.Equals(d.TableName, lsTable, StringComparison.OrdinalIgnoreCase))
+            Dim loDbds As DBDataSource = List.FirstOrDefault(Function(d) String.Equals(d.TableName, lsTable, StringComparison.OrdinalIgnoreCase))
             If loDbds Is Nothing Then Throw New Exception("The form has no DBDataSource " & lsTable)
             Return loDbds
         End Get
     End Property
 
     Friend Sub Add(ByVal loDbds As DBDataSource)
-        ioList.Add(loDbds)
+        List.Add(loDbds)
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator(Of DBDataSource) Implements IEnumerable(Of DBDataSource).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
-    End Function
 End Class
 
 Public Class DataTables
-    Implements IEnumerable(Of DataTable)
-    Private ReadOnly ioList As New List(Of DataTable)
+    Inherits HostList(Of DataTable)
 
     Default Public ReadOnly Property Item(ByVal lsUid As String) As DataTable
         Get
@@ -273,20 +251,12 @@ Public Class DataTables
 
     Public Function Add(ByVal lsUid As String) As DataTable
         Dim loDt As New DataTable(lsUid)
-        ioList.Add(loDt)
+        List.Add(loDt)
         Return loDt
     End Function
 
     Friend Function Find(ByVal lsUid As String) As DataTable
-        Return ioList.FirstOrDefault(Function(d) String.Equals(d.UniqueID, lsUid, StringComparison.OrdinalIgnoreCase))
-    End Function
-
-    Public Function GetEnumerator() As IEnumerator(Of DataTable) Implements IEnumerable(Of DataTable).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
+        Return List.FirstOrDefault(Function(d) String.Equals(d.UniqueID, lsUid, StringComparison.OrdinalIgnoreCase))
     End Function
 End Class
 
@@ -429,32 +399,23 @@ Public Class FormExt
 End Class
 
 Public Class Items
-    Implements IEnumerable(Of Item)
-    Private ReadOnly ioList As New List(Of Item)
+    Inherits HostList(Of Item)
 
     Default Public ReadOnly Property Item(ByVal lsUid As String) As Item
         Get
-            Dim loItem As Item = ioList.FirstOrDefault(Function(i) i.UniqueID = lsUid)
+            Dim loItem As Item = List.FirstOrDefault(Function(i) i.UniqueID = lsUid)
             If loItem Is Nothing Then Throw New Exception("The form has no item " & lsUid)
             Return loItem
         End Get
     End Property
 
     Public Function Exists(ByVal lsUid As String) As Boolean
-        Return ioList.Any(Function(i) i.UniqueID = lsUid)
+        Return List.Any(Function(i) i.UniqueID = lsUid)
     End Function
 
     Friend Sub Add(ByVal loItem As Item)
-        ioList.Add(loItem)
+        List.Add(loItem)
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator(Of Item) Implements IEnumerable(Of Item).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
-    End Function
 End Class
 
 Public Class Item
@@ -518,7 +479,6 @@ Public Class Form
     Public ReadOnly Property Items As New Items
     Public ReadOnly Property DataSources As New DataSources
     Public ReadOnly Property BusinessObject As New BusinessObject
-    Public Property Title As String
     Public Property Width As Integer
 
     Friend Sub New(ByVal loApp As Application, ByVal loFcp As FormCreationParams, ByVal loFather As Form)
@@ -700,7 +660,6 @@ Public Class Form
         Dim loForm As XElement = XDocument.Parse(lsXml).Descendants("form").First()
         isUid = If(loFree(lsUid), lsUid, If(loFree(loForm.@uid), loForm.@uid, lsSpareUid))
         If String.IsNullOrEmpty(isType) Then isType = loForm.@FormType
-        Title = loForm.@title
         Width = CInt(If(loForm.@width, "800"))
         If loForm.@mode IsNot Nothing Then iiMode = CType(CInt(loForm.@mode), BoFormMode)
         Dim loSources As XElement = If(loForm.Element("datasources"), New XElement("datasources"))
@@ -734,13 +693,13 @@ Public Class Form
             Dim loItem As New Item(Me, loXml)
             Dim loSpec As XElement = If(loXml.Element("specific"), New XElement("specific"))
             Select Case loItem.Type
-                Case 4 : loItem.Specific = New Button(loItem, loSpec.@caption)
-                Case 8 : loItem.Specific = New StaticText(loItem, loSpec.@caption)
+                Case 4 : loItem.Specific = New Button(loItem)
+                Case 8 : loItem.Specific = New StaticText(loItem)
                 Case 16 : loItem.Specific = New EditText(loItem, Bind(loXml.Element("databind")))
                 Case 113 : loItem.Specific = New ComboBox(loItem, Bind(loXml.Element("databind")), loSpec)
-                Case 130 : loItem.Specific = New ButtonCombo(loItem, loSpec.@caption)
+                Case 130 : loItem.Specific = New ButtonCombo(loItem)
                 Case 127 : loItem.Specific = New Matrix(loItem, loSpec.Elements("columns").Elements("action").Elements("column").Select(
-                               Function(c) New Column(c.@uid, c.@title, c.@visible <> "0", c.@editable = "1", Bind(c.Element("databind")), c.@ChooseFromListUID, c.@ChooseFromListAlias)))
+                               Function(c) New Column(c.@uid, c.@visible <> "0", c.@editable = "1", Bind(c.Element("databind")), c.@ChooseFromListUID, c.@ChooseFromListAlias)))
             End Select
             Items.Add(loItem)
         Next
@@ -752,5 +711,19 @@ Public Class Form
         If loXml.@databound <> "1" Then Return New DataBind(BoDataBindType.dbs_None, "", "")
         If String.IsNullOrEmpty(loXml.@table) Then Return New DataBind(BoDataBindType.dbs_UserDataSource, loXml.@alias, loXml.@alias)
         Return New DataBind(BoDataBindType.dbs_DBDataSource, loXml.@table, loXml.@alias)
+    End Function
+End Class
+
+''' <summary>The host's collections: a list it fills, handed out for reading.</summary>
+Public Class HostList(Of T)
+    Implements IEnumerable(Of T)
+    Friend ReadOnly List As New List(Of T)
+
+    Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+        Return List.GetEnumerator()
+    End Function
+
+    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return GetEnumerator()
     End Function
 End Class

@@ -29,12 +29,6 @@ Public Class ColumnSetting
         End Set
     End Property
 
-    Friend ReadOnly Property IsSet As Boolean
-        Get
-            Return idSum.HasValue
-        End Get
-    End Property
-
     Friend Sub Reset()
         idSum = Nothing
     End Sub
@@ -58,7 +52,6 @@ End Class
 Public Class Column
     Friend Matrix As Matrix
     Public ReadOnly Property UniqueID As String
-    Public Property Title As String
     Public Property Visible As Boolean
     Public Property Editable As Boolean
     Public ReadOnly Property DataBind As DataBind
@@ -66,10 +59,9 @@ Public Class Column
     Friend ReadOnly Property ChooseFromListUID As String
     Friend ReadOnly Property ChooseFromListAlias As String
 
-    Friend Sub New(ByVal lsUid As String, ByVal lsTitle As String, ByVal lbVisible As Boolean, ByVal lbEditable As Boolean, ByVal loBind As DataBind,
+    Friend Sub New(ByVal lsUid As String, ByVal lbVisible As Boolean, ByVal lbEditable As Boolean, ByVal loBind As DataBind,
                    ByVal lsCflUid As String, ByVal lsCflAlias As String)
         UniqueID = lsUid
-        Title = If(lsTitle, lsUid)
         Visible = lbVisible
         Editable = lbEditable
         DataBind = loBind
@@ -92,33 +84,26 @@ Public Class Column
 End Class
 
 Public Class Columns
-    Implements IEnumerable(Of Column)
-    Private ReadOnly ioList As List(Of Column)
+    Inherits HostList(Of Column)
 
-    Friend Sub New(ByVal loList As List(Of Column))
-        ioList = loList
+    Friend Sub New(ByVal loList As IEnumerable(Of Column))
+        List.AddRange(loList)
     End Sub
 
     Default Public ReadOnly Property Item(ByVal index As Object) As Column
         Get
-            Dim loColumn As Column = If(TypeOf index Is String OrElse index Is Nothing, ioList.FirstOrDefault(Function(c) c.UniqueID = CStr(index)), ioList.ElementAtOrDefault(CInt(index)))
+            Dim loColumn As Column = If(TypeOf index Is String OrElse index Is Nothing, List.FirstOrDefault(Function(c) c.UniqueID = CStr(index)), List.ElementAtOrDefault(CInt(index)))
             If loColumn Is Nothing Then Throw New Exception("The matrix has no column " & CStr(index))
             Return loColumn
         End Get
     End Property
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return ioList.Count
-        End Get
-    End Property
-
     Public Function Exists(ByVal lsUid As String) As Boolean
-        Return ioList.Any(Function(c) c.UniqueID = lsUid)
+        Return List.Any(Function(c) c.UniqueID = lsUid)
     End Function
 
     Friend Function IndexOf(ByVal loColumn As Column) As Integer
-        Return ioList.IndexOf(loColumn)
+        Return List.IndexOf(loColumn)
     End Function
 
     ''' <summary>
@@ -130,14 +115,6 @@ Public Class Columns
 
     Public Sub ReBind()
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator(Of Column) Implements IEnumerable(Of Column).GetEnumerator
-        Return ioList.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumerator()
-    End Function
 End Class
 
 Public Class CommonSetting
