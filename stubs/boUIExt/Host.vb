@@ -192,13 +192,6 @@ Public Class Forms
         Return loForm
     End Function
 
-    Friend Sub Remove(ByVal loForm As Form)
-        List.Remove(loForm)
-    End Sub
-
-    Friend Function IsOpen(ByVal loForm As Form) As Boolean
-        Return List.Contains(loForm)
-    End Function
 End Class
 
 Public Class BusinessObject
@@ -638,8 +631,8 @@ Public Class Form
     End Sub
 
     Public Sub Close()
-        App.Forms.Remove(Me)
-        If App.ActiveForm Is Me Then App.ActiveForm = If(Father IsNot Nothing AndAlso App.Forms.IsOpen(Father), Father, App.Forms.Last())
+        App.Forms.List.Remove(Me)
+        If App.ActiveForm Is Me Then App.ActiveForm = If(App.Forms.List.Contains(Father), Father, App.Forms.Last())
         App.Note("form " & UniqueID & " closed")
     End Sub
 
