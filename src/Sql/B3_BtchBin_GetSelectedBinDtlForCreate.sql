@@ -1,31 +1,11 @@
--- Loads the bin assignments already stored on a receiving document: one row per line, batch and
--- bin with the assigned quantity summed. Called by bin assignment B3S034 and batch creation B3S032.
+-- Loads the bin assignments already stored on a receiving document (rows with CreatedQty): one
+-- row per line, batch and bin with the assigned quantity summed, as the picks' list gives them.
+-- Called by bin assignment B3S034 and batch creation B3S032.
 create function b3_btchbin_getselectedbindtlforcreate(p_rows text)
 returns table(lineid int, itemline int, distnumber text, binentry int, bincode text, quantity numeric,
               objtype text, itemcode text, itemver text, loccode text, basetype text, baseentry int, baseline int)
 language sql stable as $$
-  with r as (
-    select x.ord, x.itemcode, coalesce(x.itemver, '') as itemver, coalesce(x.loccode, '') as loccode,
-           nullif(x.itemline, '')::int as itemline, coalesce(x.distnumber, '') as distnumber,
-           nullif(x.binentry, '')::int as binentry, coalesce(nullif(x.createdqty, '')::numeric, 0) as createdqty,
-           coalesce(x.basetype, '') as basetype, coalesce(nullif(x.baseentry, '')::int, 0) as baseentry,
-           coalesce(nullif(x.baseline, '')::int, 0) as baseline, coalesce(x.objtype, '') as objtype
-    from xmltable('/R/Row' passing xmlparse(document '<R>' || coalesce(p_rows, '') || '</R>')
-           columns ord for ordinality, itemcode text path 'ItemCode', itemver text path 'ItemVer',
-                   loccode text path 'LocCode', itemline text path 'ItemLine', distnumber text path 'DistNumber',
-                   binentry text path 'BinEntry', createdqty text path 'CreatedQty', basetype text path 'BaseType',
-                   baseentry text path 'BaseEntry', baseline text path 'BaseLine', objtype text path 'ObjType') x
-  ),
-  g as (
-    select distinct on (r.itemline, r.distnumber, r.binentry) r.*,
-           sum(r.createdqty) over (partition by r.itemline, r.distnumber, r.binentry) as total
-    from r
-    order by r.itemline, r.distnumber, r.binentry, r.ord
-  )
-  select row_number() over (order by g.itemline, g.distnumber, o.bincode, g.binentry)::int,
-         g.itemline, g.distnumber, g.binentry, o.bincode, g.total,
-         g.objtype, g.itemcode, g.itemver, g.loccode, g.basetype, g.baseentry, g.baseline
-  from g
-  left join obin o on o.absentry = g.binentry
-  order by 1
+  select s.lineid, s.itemline, s.distnumber, s.binentry, s.bincode, s.selectqty, s.objtype, s.itemcode,
+         s.itemver, s.loccode, s.basetype, s.baseentry, s.baseline
+  from b3_btchbin_getselectedbindtlforselect(p_rows) s
 $$;
