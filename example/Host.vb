@@ -53,7 +53,7 @@ Public Class Host
                     Dim laW As String() = w(2)
                     Dim loResult As Object = If(laW.Length = 1, Form.InvokeMethod(laW(0)),
                         Form.InvokeMethod(laW(0), If(laW(1).StartsWith("@"), IO.File.ReadAllText(IO.Path.Combine(isDir, laW(1).Substring(1))), laW(1))))
-                    If Not "".Equals(loResult) Then ioOut.WriteLine("result: " & Text(loResult))
+                    If loResult IsNot Nothing Then ioOut.WriteLine("result: " & Text(loResult))
                 Case "set" : Form.SetText(w(2)(0), w(2).ElementAtOrDefault(1))
                 Case "cell" : Matrix(w(4)(0)).EnterCell(w(4)(1), CInt(w(4)(2)), w(4).ElementAtOrDefault(3))
                 Case "addrow" : Matrix(lsRest).AddRowByUser()

@@ -187,13 +187,13 @@ Public NotInheritable Class B3S031
       ioMtx_10.Columns.SaveBound()
 
       ioMtx_20 = GetItemSpecific("Mtx_20")
-      ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
+      ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Auto, False)
       ioMtx_20.AutoSelectRow = True
       ioMtx_20.Columns.SaveBound()
       ioMtx_20.Columns("SelectQty").ColumnSetting.SumType = BoColumnSumType.st_Sum
 
       ioMtx_30 = GetItemSpecific("Mtx_30")
-      ioMtx_30.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
+      ioMtx_30.SetSelectionModeEx(BoMatrixSelect.ms_Auto, False)
       ioMtx_30.AutoSelectRow = True
       ioMtx_30.Columns("SelectQty").ColumnSetting.SumType = BoColumnSumType.st_Sum
 

@@ -77,10 +77,10 @@ Public NotInheritable Class B3S033
 
         ioMtx_10.SetSelectionModeEx(boUIExt.BoMatrixSelect.ms_Auto, False)
         ioMtx_10.AutoSelectRow = True
-        ioMtx_20.SetSelectionModeEx(boUIExt.BoMatrixSelect.ms_Single, False)
+        ioMtx_20.SetSelectionModeEx(boUIExt.BoMatrixSelect.ms_Auto, False)
         ioMtx_20.AutoSelectRow = True
         ioMtx_20.Columns("SelectQty").ColumnSetting.SumType = boUIExt.BoColumnSumType.bst_Auto
-        ioMtx_30.SetSelectionModeEx(boUIExt.BoMatrixSelect.ms_Single, False)
+        ioMtx_30.SetSelectionModeEx(boUIExt.BoMatrixSelect.ms_Auto, False)
         ioMtx_30.AutoSelectRow = True
         ioMtx_30.Columns("SelectQty").ColumnSetting.SumType = boUIExt.BoColumnSumType.bst_Auto
 

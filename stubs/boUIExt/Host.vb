@@ -520,13 +520,13 @@ Public Class Form
         End Get
     End Property
 
-    ''' <summary>Hands the call to every FormExt of the form; the answer is never Nothing.</summary>
+    ''' <summary>Hands the call to every FormExt of the form; Nothing when none of them answers.</summary>
     Public Function InvokeMethod(ByVal lsMethod As String, ParamArray laParams() As Object) As Object
-        Dim loResult As Object = String.Empty
+        Dim loResult As Object = Nothing
         For Each loExt In Exts.ToList()
             loExt.FireInvoke(lsMethod, laParams, loResult)
         Next
-        Return If(loResult, String.Empty)
+        Return loResult
     End Function
 
     ''' <summary>

@@ -130,6 +130,7 @@ Public Class Matrix
     Private ReadOnly ioSelected As New List(Of Integer)
     Private iiAnchor As Integer
     Private iiActive As Integer
+    Private iiSelectionMode As BoMatrixSelect = BoMatrixSelect.ms_Auto
 
     Public Event On_RowChange(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean)
     Public Event On_DoubleClick(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean)
@@ -189,7 +190,9 @@ Public Class Matrix
         End Get
     End Property
 
+    ''' <summary>ms_Single keeps one row selected: Ctrl and Shift clicks select the clicked row alone.</summary>
     Public Sub SetSelectionModeEx(ByVal liMode As BoMatrixSelect, ByVal lbUnused As Boolean)
+        iiSelectionMode = liMode
     End Sub
 
     Public Sub AutoResizeColumns()
@@ -327,7 +330,7 @@ Public Class Matrix
             ioSelected.Remove(liRow)
             Return
         End If
-        If Not lbMulti Then ioSelected.Clear()
+        If Not lbMulti OrElse iiSelectionMode = BoMatrixSelect.ms_Single Then ioSelected.Clear()
         If Not ioSelected.Contains(liRow) Then ioSelected.Add(liRow)
         iiAnchor = liRow
         Activate(liRow)
@@ -342,7 +345,7 @@ Public Class Matrix
     End Function
 
     Friend Sub Pick(ByVal liRow As Integer, ByVal liModifiers As BoModifiersEnum)
-        Select Case liModifiers
+        Select Case If(iiSelectionMode = BoMatrixSelect.ms_Single, BoModifiersEnum.mt_None, liModifiers)
             Case BoModifiersEnum.mt_CTRL
                 If Not ioSelected.Remove(liRow) Then ioSelected.Add(liRow)
                 iiAnchor = liRow

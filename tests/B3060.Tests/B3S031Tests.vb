@@ -21,7 +21,7 @@ Public Class B3S031Tests
     <Fact>
     Public Sub SelectUnselectAndAutoSelectKeepEachLinesPicks()
         ioHost.OpenDocument("matr.xml", "38", "A001 W01 10", "A001 W01 3")
-        ioHost.Run("dblclick 38 Quantity 1", "click AutoSelect")
+        ioHost.Run("dblclick 38 Quantity 1", "cell Mtx_20 SelectQty 3 3", "click Select", "cell Mtx_20 SelectQty 2 2", "click Select", "click AutoSelect")
         Assert.Equal({"A-02,4", "A-01,6"}, Picks())
         ioHost.Run("row Mtx_10 2")
         Assert.Equal({"2", "2", "5"}, ioHost.Column("Mtx_20", "OpenQty"))
