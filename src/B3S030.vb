@@ -200,7 +200,7 @@ Partial Public Class B3S030
 	Private Function NeedBatchOrBin(ByRef loForm As boUIExt.Form, ByVal lsRegKey As String) As Boolean
 		Dim lbNeed As Boolean = False
 		Dim lsReturnType As Object = loForm.InvokeMethod("B3_NeedBatchOrBin", {lsRegKey})
-		If lbNeed.GetType Is lsReturnType.GetType Then
+		If lsReturnType IsNot Nothing AndAlso lbNeed.GetType Is lsReturnType.GetType Then
 			lbNeed = CBool(lsReturnType)
 		End If
 		Return lbNeed

@@ -727,10 +727,9 @@ Public NotInheritable Class B3S031
 
     '检查注册窗体是否只读
     ibFormReadOnly = False
-    ' loResult must not be Nothing, since GetType is called on it. Any non-Boolean result keeps
-    ' the form editable.
+    ' No answer, or any non-Boolean result, keeps the form editable.
     Dim loResult As Object = ioForm_Father.InvokeMethod("B3_IsBtchBinReadOnly", Nothing)
-    If ibFormReadOnly.GetType Is loResult.GetType Then
+    If loResult IsNot Nothing AndAlso ibFormReadOnly.GetType Is loResult.GetType Then
       ibFormReadOnly = CBool(loResult)
     End If
 

@@ -588,7 +588,7 @@ Public NotInheritable Class B3S032
 
         Dim loResObj As Object
         loResObj = ioForm_Father.InvokeMethod("B3_IsBtchBinReadOnly", Nothing)
-        If ibFormReadOnly.GetType Is loResObj.GetType Then
+        If loResObj IsNot Nothing AndAlso ibFormReadOnly.GetType Is loResObj.GetType Then
             ibFormReadOnly = loResObj
         End If
 

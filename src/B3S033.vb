@@ -336,7 +336,7 @@ Public NotInheritable Class B3S033
         'ibFormReadOnly
         ibFormReadOnly = False
         Dim loIsBtchBinReadOnly As Object = ioForm_Father.InvokeMethod("B3_IsBtchBinReadOnly", Nothing)
-        If ibFormReadOnly.GetType = loIsBtchBinReadOnly.GetType Then
+        If loIsBtchBinReadOnly IsNot Nothing AndAlso ibFormReadOnly.GetType = loIsBtchBinReadOnly.GetType Then
             ibFormReadOnly = CType(loIsBtchBinReadOnly, Boolean)
         End If
 

@@ -440,7 +440,7 @@ Public NotInheritable Class B3S034
         lvFormReadOnly = ioForm_Father.InvokeMethod("B3_IsBtchBinReadOnly", Nothing)
         ' The parent's answer is used only when it is a Boolean. Any other result type leaves the
         ' form editable.
-        If ibFormReadOnly.GetType Is lvFormReadOnly.GetType Then
+        If lvFormReadOnly IsNot Nothing AndAlso ibFormReadOnly.GetType Is lvFormReadOnly.GetType Then
             ibFormReadOnly = lvFormReadOnly
         End If
 

@@ -126,9 +126,9 @@ Public Class B3S040
 			' Drops the marker and the one character after it. Example: "分支 X" has length 4
 			' and the marker at 1, so 4-1-2 = 1 and the result is "X". The "Branch" case drops
 			' 6 characters plus one in the same way.
-			ActS1 = Strings.Right(ActSText, Len(ActSText) - InStr(ActSText, "分支") - 2)
+			ActS1 = Strings.Right(ActSText, Math.Max(0, Len(ActSText) - InStr(ActSText, "分支") - 2))
 		Else
-			ActS1 = Strings.Right(ActSText, Len(ActSText) - InStr(ActSText, "Branch") - 6)
+			ActS1 = Strings.Right(ActSText, Math.Max(0, Len(ActSText) - InStr(ActSText, "Branch") - 6))
 		End If
 		If Not String.IsNullOrEmpty(ActS1) Then
 			ActS1 = ActS1.Trim()

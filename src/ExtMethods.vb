@@ -26,7 +26,7 @@ Module ExtMethods
 		Dim ltRes As Boolean = False
 		Dim lo As Object = loForm.InvokeMethod("B3_IsRegKeyReged", lsRegKey)
 		' Any result that is not a Boolean counts as not registered.
-		If ltRes.GetType() = lo.GetType() Then
+		If lo IsNot Nothing AndAlso ltRes.GetType() = lo.GetType() Then
 			ltRes = CBool(lo)
 		End If
 		Return ltRes

@@ -40,6 +40,14 @@ Public Class B3S030Tests
     End Sub
 
     <Fact>
+    Public Sub DocumentThatAnswersNothingIsSavedUnchecked()
+        ioHost.OpenBareDocument("sn.xml", "B001 W01 5")
+        Dim lsOut As String = ioHost.Run("click 1")
+        Assert.DoesNotContain("error", lsOut)
+        Assert.Contains("document added", lsOut)
+    End Sub
+
+    <Fact>
     Public Sub RefreshShowsTheBinsOfEachLine()
         ioHost.OpenDocument("sn.xml", "38", "B001 W01 8", "B001 W01 5")
         Dim loBins As DBDataSource = ioHost.Form.DataSources.DBDataSources.Item("@B3DOC3")

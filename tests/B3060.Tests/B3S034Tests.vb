@@ -15,6 +15,13 @@ Public Class B3S034Tests
     End Sub
 
     <Fact>
+    Public Sub OpensEditableForADocumentThatAnswersNothing()
+        ioHost.OpenBareDocument("deliv.xml", "B001 W01 10")
+        Assert.Contains("form B3S034 (B3S034) opened, modal", ioHost.Run("dblclick 38 BinAlloc 1"))
+        Assert.Equal(boUIExt.BoFormMode.fm_OK_MODE, ioHost.Form.Mode)
+    End Sub
+
+    <Fact>
     Public Sub AutoAllocForTheActiveLineOrEveryLine()
         ioHost.OpenDocument("matr.xml", "38", "B001 W01 10", "B001 W01 4")
         ioHost.Run("dblclick 38 BinAlloc 2", "combo AutoAlloc 1")

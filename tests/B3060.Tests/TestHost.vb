@@ -42,6 +42,19 @@ Public Class TestHost
         Return Run(loActions.ToArray())
     End Function
 
+    ''' <summary>Opens the example document's layout as a form type that no module handles, so nothing answers the add-on's questions.</summary>
+    Public Sub OpenBareDocument(ByVal lsRegistration As String, ByVal lsLine As String)
+        Dim loFcp As FormCreationParams = CType(Host.App.CreateObject(BoCreatableObjectType.cot_FormCreationParams), FormCreationParams)
+        loFcp.FormType = "B3BARE"
+        loFcp.XmlData = IO.File.ReadAllText(IO.Path.Combine(ExampleDir, "Forms", "B3DOC.xml"))
+        Run("title 库存管理 - 分支 上海店")
+        Host.App.Forms.AddEx(loFcp)
+        Form.DataSources.DBDataSources.Item("@B3DOC1").SetValue("LineId", 0, "1")
+        Matrix("38").LoadFromDataSource()
+        Dim laWords As String() = lsLine.Split(" "c)
+        Run("invoke B3_RegForBatchOrBin @reg/" & lsRegistration, "cell 38 ItemCode 1 " & laWords(0), "cell 38 WhsCode 1 " & laWords(1), "cell 38 Quantity 1 " & laWords(2))
+    End Sub
+
     Public ReadOnly Property Form As Form
         Get
             Return Host.App.ActiveForm
