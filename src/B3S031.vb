@@ -1200,10 +1200,10 @@ GoNext_Batch2:
       ' The line's result rows are replaced, not merged, so a batch saved twice does not appear
       ' twice.
       ioDt_BtchResult.RemoveRecords("[ItemLine]=" & liItemLine.ToString())
-      ' Rows with no positive quantity are not kept as selections.
-      ioDt_SelectBtch.RemoveRecords("[SelectQty] <= 0")
       '将界面上的值刷新到底层的DataTable
       ioMtx_30.FlushToDataSource()
+      ' Rows with no positive quantity are not kept as selections.
+      ioDt_SelectBtch.RemoveRecords("[SelectQty] <= 0")
 
       CopyFromEx(ioDt_BtchResult, ioDt_SelectBtch, 0, ioDt_SelectBtch.Rows.Count, True)
     End If

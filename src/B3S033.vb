@@ -585,11 +585,11 @@ Label_End_For:
             Dim lsWhere As String = "[ItemLine]=" & llItemLine.ToString() & " and [DistNumber]=""" & lsDistNumber.ToString() & """"
             ioDt_BinResult.RemoveRecords(lsWhere)
 
+            ioMtx_30.FlushToDataSource()
+
             ' Picks with zero or negative quantity are dropped rather than stored.
             lsWhere = "[SelectQty] <= 0"
             ioDt_SelectBin.RemoveRecords(lsWhere)
-
-            ioMtx_30.FlushToDataSource()
             ExtMethods.CopyFromEx(ioDt_BinResult, ioDt_SelectBin, 0, ioDt_SelectBin.Rows.Count, True)
         End If
 

@@ -43,6 +43,20 @@ Public Class B3S031Tests
     End Function
 
     <Fact>
+    Public Sub PicksOfNoQuantityAreDropped()
+        ioHost.OpenDocument("matr.xml", "38", "A001 W01 10")
+        Dim loBatches As boUIExt.DBDataSource = ioHost.Form.DataSources.DBDataSources.Item("@B3DOC2")
+        For Each laBatch In {({"0", "A-01", "0"}), ({"1", "A-02", "4"})}
+            If laBatch(0) = "1" Then loBatches.InsertRecord(1)
+            For Each laField In {({"U_ItemLine", "1"}), ({"U_DistNumber", laBatch(1)}), ({"U_Quantity", laBatch(2)}), ({"U_ObjType", "Batch"}), ({"U_ItemCode", "A001"}), ({"U_ItemVer", "0"}), ({"U_WhsCode", "W01"})}
+                loBatches.SetValue(laField(0), CInt(laBatch(0)), laField(1))
+            Next
+        Next
+        ioHost.Run("dblclick 38 Quantity 1", "click 1")
+        Assert.Equal({"1,A-02,4"}, ioHost.Records("@B3DOC2", "U_ItemLine", "U_DistNumber", "U_Quantity"))
+    End Sub
+
+    <Fact>
     Public Sub FindSelectsTheNextMatchingBatch()
         ioHost.OpenDocument("matr.xml", "38", "A001 W01 10")
         ioHost.Run("dblclick 38 Quantity 1", "set Find A-0", "enter Find")
