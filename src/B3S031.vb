@@ -1736,7 +1736,7 @@ GoNext_Batch2:
       If ioMtx_10.GetNextSelectedRow(0, BoOrderType.ot_RowOrder) <= 0 Then
         '找到ioMtx_ItemDetail已选择的行，将ioMtx_10中行的主键Itemline在ioMtx_ItemDetail中查找相对应的行
         Dim liRowDetail As Integer = ioMtx_ItemDetail.ActiveRow
-        ' When the father has no active row, the first row is selected.
+        ' When the father has no active row, or its line is not listed, the first row is selected.
         If liRowDetail <= 0 Then
           liRowDetail = 1
         Else
@@ -1744,6 +1744,7 @@ GoNext_Batch2:
           Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, liRowDetail), liItem)
 
           Dim liDetail As Integer
+          liRowDetail = 1
           For liRow As Integer = 1 To ioMtx_10.VisualRowCount
             Integer.TryParse(ioMtx_10.GetValue("ItemLine", liRow), liDetail)
             If liDetail = liItem Then

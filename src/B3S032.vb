@@ -1308,7 +1308,7 @@ Public NotInheritable Class B3S032
 
         ' Nothing happens while a row is already selected. Otherwise the row whose ItemLine
         ' matches the father's active line is chosen, or row 1 when the father has no active
-        ' row.
+        ' row or its line is not listed.
         If ioMtx_10 IsNot Nothing AndAlso ioMtx_10.VisualRowCount > 0 AndAlso
            ioMtx_10.GetNextSelectedRow(0, BoOrderType.ot_SelectionOrder) <= 0 Then
 
@@ -1320,6 +1320,7 @@ Public NotInheritable Class B3S032
                 '查询与矩阵10行对应的行
                 Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, liRowMtx20), liItemLine)
 
+                liRowMtx20 = 1
                 For liRowMtx10 = 1 To ioMtx_10.VisualRowCount
                     Integer.TryParse(ioMtx_10.GetValue("ItemLine", liRowMtx10), liItemLine10)
 

@@ -1008,7 +1008,7 @@ Label_End_For:
     ''' <summary>
     ''' Called by the father through B3_AutoSelectRowMtx10. It does nothing when ioMtx_10 is empty
     ''' or already has a selection. Otherwise it selects the row matching the father's active line
-    ''' and batch, or row 1 when the father has no active row.
+    ''' and batch, or row 1 when the father has no active row or its line is not listed.
     ''' </summary>
     Private Sub AutoSelectRowMtx10()
         If ioMtx_10 Is Nothing OrElse ioMtx_10.VisualRowCount <= 0 _
@@ -1031,6 +1031,7 @@ Label_End_For:
 
             Dim llItemLine As Integer
             Dim lsDistNum As String
+            liRow = 1
             For X As Integer = 1 To ioMtx_10.VisualRowCount
                 Integer.TryParse(ioMtx_10.GetValue("ItemLine", X), llItemLine)
                 lsDistNum = ioMtx_10.GetValue("DistNumber", X)

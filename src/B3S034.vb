@@ -792,7 +792,8 @@ Public NotInheritable Class B3S034
         End If
 
         ' An existing selection is kept. Only when nothing is selected does the parent's active
-        ' line and batch choose the row, and row 1 is the fallback.
+        ' line and batch choose the row, and row 1 is the fallback when the parent has no active
+        ' row or its line is not listed.
         If ioMtx_10.GetNextSelectedRow(0, BoOrderType.ot_RowOrder) > 0 Then
             'Already has select row
             Exit Sub
@@ -809,6 +810,7 @@ Public NotInheritable Class B3S034
                 lsDistNum = String.Empty
             End If
 
+            llMtx10Row = 1
             For X As Integer = 1 To ioMtx_10.VisualRowCount
                 Integer.TryParse(ioMtx_10.GetValue("ItemLine", X), llMtx10ItemLine)
                 lsMtx10Dist = ioMtx_10.GetValue("DistNumber", X)

@@ -16,6 +16,13 @@ Public Class B3S033Tests
     End Sub
 
     <Fact>
+    Public Sub OpensOnTheFirstLineWhenTheFathersLineIsNotListed()
+        ioHost.OpenDocument("sn.xml", "38", "B001 W01 10", "B001 W01 12", "B001 W01 0")
+        Assert.DoesNotContain("error", ioHost.Run("dblclick 38 BinAlloc 3"))
+        Assert.Equal(1, ioHost.Matrix("Mtx_10").ActiveRow)
+    End Sub
+
+    <Fact>
     Public Sub SelectUnselectAndAutoSelectKeepEachLinesPicks()
         ioHost.OpenDocument("sn.xml", "38", "B001 W01 10", "B001 W01 12")
         ioHost.Run("dblclick 38 BinAlloc 1", "cell Mtx_20 SelectQty 1 4", "click Select")

@@ -22,6 +22,13 @@ Public Class B3S034Tests
     End Sub
 
     <Fact>
+    Public Sub OpensOnTheFirstLineWhenTheFathersLineIsNotListed()
+        ioHost.OpenDocument("recp.xml", "38", "B001 W01 10", "B001 W01 4", "B001 W01 0")
+        Assert.DoesNotContain("error", ioHost.Run("dblclick 38 BinAlloc 3"))
+        Assert.Equal(1, ioHost.Matrix("Mtx_10").ActiveRow)
+    End Sub
+
+    <Fact>
     Public Sub AutoAllocForTheActiveLineOrEveryLine()
         ioHost.OpenDocument("matr.xml", "38", "B001 W01 10", "B001 W01 4")
         ioHost.Run("dblclick 38 BinAlloc 2", "combo AutoAlloc 1")
