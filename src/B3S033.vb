@@ -172,6 +172,7 @@ Public NotInheritable Class B3S033
         SaveSelectedBin(ioMtx_10.ActiveRow)
 
         If Not ibFormReadOnly Then
+            Dim liOnlyLine As Integer = -1
             ' A single row with an empty bin code is treated as a blank row and cleared instead of
             ' filtered.
             If DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin) = 1 AndAlso String.IsNullOrEmpty(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.BinCodeUid, 0)) Then
@@ -179,10 +180,12 @@ Public NotInheritable Class B3S033
             Else
                 ' Otherwise only rows of this object type are removed, and in Add and Cancel modes,
                 ' and for the picked batches of one line (EditBin), only those of the father's active
-                ' line. The rows are then rebuilt from ioDt_BinResult.
+                ' line. The rows are then rebuilt from ioDt_BinResult, in those modes from its rows
+                ' of that line alone.
                 Dim lsWhere As String = String.Format("[{0}]=""{1}""", ioItemLocation.BinLocation.ObjTypeColUid, ioItemLocation.BinLocation.ObjType)
                 If ioItemLocation.FormOpType = B3070.B3_FormOpType.Add OrElse ioItemLocation.FormOpType = B3070.B3_FormOpType.Cancel OrElse ioItemLocation.FormOpType = B3070.B3_FormOpType.EditBin Then
                     lsWhere &= String.Format(" and [{0}]={1}", ioItemLocation.BinLocation.ItemLineColUid, ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, ioMtx_ItemDetail.ActiveRow))
+                    Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, ioMtx_ItemDetail.ActiveRow), liOnlyLine)
                 End If
                 DbDtMethods.RemoveRecords(ioDbds_Bin, ioDt_Bin, lsWhere)
             End If
@@ -192,12 +195,13 @@ Public NotInheritable Class B3S033
 
             For X As Integer = 0 To ioDt_BinResult.Rows.Count - 1
                 ioDt_BinResult.Rows.Offset = X
-                ' Appends at the end; GetOffset then gives the new row's index.
-                DbDtMethods.InsertRecord(ioDbds_Bin, ioDt_Bin, DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin), True)
-                Dim liRow As Integer = DbDtMethods.GetOffset(ioDbds_Bin, ioDt_Bin)
                 ' TryParse sets the target to 0 on failure, so a bad value gives 0 rather than the
                 ' previous row's value.
                 Integer.TryParse(ExtMethods.GetValueStr(ioDt_BinResult, "ItemLine"), llItemLine)
+                If liOnlyLine >= 0 AndAlso llItemLine <> liOnlyLine Then Continue For
+                ' Appends at the end; GetOffset then gives the new row's index.
+                DbDtMethods.InsertRecord(ioDbds_Bin, ioDt_Bin, DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin), True)
+                Dim liRow As Integer = DbDtMethods.GetOffset(ioDbds_Bin, ioDt_Bin)
                 Decimal.TryParse(ExtMethods.GetValueStr(ioDt_BinResult, "SelectQty"), lcSltQty)
                 DbDtMethods.SetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ItemLineColUid, liRow, llItemLine.ToString)
                 DbDtMethods.SetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.QuantityColUid, liRow, lcSltQty.ToString)

@@ -177,6 +177,7 @@ Public NotInheritable Class B3S034
             SaveSelectedBin(ioMtx_10.ActiveRow)
 
             If ibFormReadOnly = False AndAlso ioMtx_10.VisualRowCount > 0 Then
+                Dim llOnlyLine As Integer = -1
                 ' A bin source holding one row with an empty bin code is treated as an empty
                 ' placeholder and cleared. Otherwise only rows of this object type are removed
                 ' before BinResult is written back.
@@ -190,19 +191,22 @@ Public NotInheritable Class B3S034
                     If ioItemLocation.FormOpType = B3_FormOpType.Create OrElse ioItemLocation.FormOpType = B3_FormOpType.Update _
                         OrElse ioItemLocation.FormOpType = B3_FormOpType.NewBin OrElse ioItemLocation.FormOpType = B3_FormOpType.IB Then
                         lsRowFillter = lsRowFillter & String.Format(" and [{0}]={1}", ioItemLocation.BinLocation.ItemLineColUid, ioMtx_10.GetValue("ItemLine", 1))
+                        Integer.TryParse(ioMtx_10.GetValue("ItemLine", 1), llOnlyLine)
                     End If
 
                     DbDtMethods.RemoveRecords(ioDbds_Bin, ioDt_Bin, lsRowFillter)
                 End If
 
-                ' Every row of BinResult is appended, not just the active line's. That is why
-                ' SaveSelectedBin must run first, so the active row's latest edits are included.
+                ' Every row of BinResult is appended, not just the active line's, except where
+                ' removal was limited to one item line above: then only that line's rows. That is
+                ' why SaveSelectedBin must run first, so the active row's latest edits are included.
                 For X As Integer = 0 To ioDt_BinResult.Rows.Count - 1
                     ioDt_BinResult.Rows.Offset = X
+                    Integer.TryParse(ioDt_BinResult.GetValueStr("ItemLine"), llItemLine)
+                    If llOnlyLine >= 0 AndAlso llItemLine <> llOnlyLine Then Continue For
                     DbDtMethods.InsertRecord(ioDbds_Bin, ioDt_Bin, DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin), True)
                     llDest = DbDtMethods.GetOffset(ioDbds_Bin, ioDt_Bin)
 
-                    Integer.TryParse(ioDt_BinResult.GetValueStr("ItemLine"), llItemLine)
                     Decimal.TryParse(ioDt_BinResult.GetValueStr("Quantity"), ldQuantity)
                     DbDtMethods.SetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ItemLineColUid, llDest, llItemLine.ToString())
                     DbDtMethods.SetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.QuantityColUid, llDest, ldQuantity.ToString())

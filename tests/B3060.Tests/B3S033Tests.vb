@@ -74,6 +74,15 @@ Public Class B3S033Tests
     End Sub
 
     <Fact>
+    Public Sub OkForTheActiveLineKeepsTheOtherLinesOnce()
+        ioHost.OpenDocument("sn.xml", "38", "B001 W01 3", "B001 W01 5")
+        ioHost.Run("dblclick 38 BinAlloc 1", "click AutoSelect", "row Mtx_10 2", "click AutoSelect", "click 1", "row 38 2")
+        ioHost.OpenPicker("B3S033", "sn.xml", B3070.B3_FormOpType.Add)
+        ioHost.Run("click 1")
+        Assert.Equal({"1,3", "2,3", "2,2"}, ioHost.Records("@B3DOC3", "U_ItemLine", "U_Quantity"))
+    End Sub
+
+    <Fact>
     Public Sub SaveCheckOpensThePickerOnAShortLine()
         ioHost.OpenDocument("sn.xml", "38", "B001 W01 3", "B001 W01 5")
         ioHost.Run("dblclick 38 BinAlloc 1", "click AutoSelect", "click 1")

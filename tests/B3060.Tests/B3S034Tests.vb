@@ -42,6 +42,15 @@ Public Class B3S034Tests
     End Sub
 
     <Fact>
+    Public Sub OkForTheFirstLineKeepsTheOtherLinesOnce()
+        ioHost.OpenDocument("recp.xml", "38", "B001 W01 10", "B001 W01 4")
+        ioHost.Run("dblclick 38 BinAlloc 1", "combo AutoAlloc 2", "click 1")
+        ioHost.OpenPicker("B3S034", "recp.xml", B3070.B3_FormOpType.Update)
+        ioHost.Run("click 1")
+        Assert.Equal({"2,4", "1,10"}, ioHost.Records("@B3DOC3", "U_ItemLine", "U_Quantity"))
+    End Sub
+
+    <Fact>
     Public Sub AutoAllocNeedsLines()
         ioHost.OpenDocument("recp.xml", "38", "B001 W01 0")
         ioHost.Run("dblclick 38 BinAlloc 1")

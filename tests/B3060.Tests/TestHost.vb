@@ -55,6 +55,17 @@ Public Class TestHost
         Run("invoke B3_RegForBatchOrBin @reg/" & lsRegistration, "cell 38 ItemCode 1 " & laWords(0), "cell 38 WhsCode 1 " & laWords(1), "cell 38 Quantity 1 " & laWords(2))
     End Sub
 
+    ''' <summary>Opens a picker on the active document under another operation type, as another module would.</summary>
+    Public Sub OpenPicker(ByVal lsFormType As String, ByVal lsRegistration As String, ByVal liOpType As B3070.B3_FormOpType)
+        Dim loReg As B3070.ItemLocation = Ti.Utils.XmlUtils.Deserialize(Of B3070.ItemLocation)(IO.File.ReadAllText(IO.Path.Combine(ExampleDir, "reg", lsRegistration)))
+        loReg.FormOpType = liOpType
+        Dim loFcp As FormCreationParams = CType(Host.App.CreateObject(BoCreatableObjectType.cot_FormCreationParams), FormCreationParams)
+        loFcp.FormType = lsFormType
+        loFcp.Modal = True
+        loFcp.Params.Add("ItemLocation", loReg, BoParamPermission.bpp_Modifiable)
+        Host.App.Forms.AddEx(loFcp).InvokeMethod("B3_AutoSelectRowMtx10", Nothing)
+    End Sub
+
     Public ReadOnly Property Form As Form
         Get
             Return Host.App.ActiveForm
