@@ -50,15 +50,7 @@ Public Class B3S030Tests
     <Fact>
     Public Sub RefreshShowsTheBinsOfEachLine()
         ioHost.OpenDocument("sn.xml", "38", "B001 W01 8", "B001 W01 5")
-        Dim loBins As DBDataSource = ioHost.Form.DataSources.DBDataSources.Item("@B3DOC3")
-        For Each laBin In {({"1", "6"}), ({"1", "1"}), ({"2", "4"})}
-            loBins.InsertRecord(loBins.Size)
-            loBins.SetValue("U_ItemLine", loBins.Size - 1, laBin(0))
-            loBins.SetValue("U_Quantity", loBins.Size - 1, laBin(1))
-            loBins.SetValue("U_ItemCode", loBins.Size - 1, "B001")
-            loBins.SetValue("U_ItemVer", loBins.Size - 1, "0")
-            loBins.SetValue("U_WhsCode", loBins.Size - 1, "W01")
-        Next
+        ioHost.SetRecords("@B3DOC3", "U_ItemLine,U_Quantity,U_ItemCode,U_ItemVer,U_WhsCode", "1,6,B001,0,W01", "1,1,B001,0,W01", "2,4,B001,0,W01")
         ioHost.Run("invoke B3_RefreshBinAlloc DOC")
         Assert.Equal({"7", "4"}, ioHost.Column("38", "BinAlloc"))
         Assert.Equal({"7", "4"}, ioHost.Records("@B3DOC1", "U_BinAlloc"))

@@ -45,13 +45,7 @@ Public Class B3S031Tests
     <Fact>
     Public Sub PicksOfNoQuantityAreDropped()
         ioHost.OpenDocument("matr.xml", "38", "A001 W01 10")
-        Dim loBatches As boUIExt.DBDataSource = ioHost.Form.DataSources.DBDataSources.Item("@B3DOC2")
-        For Each laBatch In {({"0", "A-01", "0"}), ({"1", "A-02", "4"})}
-            If laBatch(0) = "1" Then loBatches.InsertRecord(1)
-            For Each laField In {({"U_ItemLine", "1"}), ({"U_DistNumber", laBatch(1)}), ({"U_Quantity", laBatch(2)}), ({"U_ObjType", "Batch"}), ({"U_ItemCode", "A001"}), ({"U_ItemVer", "0"}), ({"U_WhsCode", "W01"})}
-                loBatches.SetValue(laField(0), CInt(laBatch(0)), laField(1))
-            Next
-        Next
+        ioHost.SetRecords("@B3DOC2", "U_ItemLine,U_DistNumber,U_Quantity,U_ObjType,U_ItemCode,U_ItemVer,U_WhsCode", "1,A-01,0,Batch,A001,0,W01", "1,A-02,4,Batch,A001,0,W01")
         ioHost.Run("dblclick 38 Quantity 1", "click 1")
         Assert.Equal({"1,A-02,4"}, ioHost.Records("@B3DOC2", "U_ItemLine", "U_DistNumber", "U_Quantity"))
     End Sub

@@ -44,13 +44,7 @@ Public Class B3S033Tests
     <Fact>
     Public Sub PicksOfNoQuantityAreDropped()
         ioHost.OpenDocument("sn.xml", "38", "B001 W01 10")
-        Dim loBins As boUIExt.DBDataSource = ioHost.Form.DataSources.DBDataSources.Item("@B3DOC3")
-        For Each laBin In {({"0", "101", "0"}), ({"1", "103", "4"})}
-            If laBin(0) = "1" Then loBins.InsertRecord(1)
-            For Each laField In {({"U_ItemLine", "1"}), ({"U_BinEntry", laBin(1)}), ({"U_Quantity", laBin(2)}), ({"U_ObjType", "None"}), ({"U_ItemCode", "B001"}), ({"U_ItemVer", "0"}), ({"U_WhsCode", "W01"})}
-                loBins.SetValue(laField(0), CInt(laBin(0)), laField(1))
-            Next
-        Next
+        ioHost.SetRecords("@B3DOC3", "U_ItemLine,U_BinEntry,U_Quantity,U_ObjType,U_ItemCode,U_ItemVer,U_WhsCode", "1,101,0,None,B001,0,W01", "1,103,4,None,B001,0,W01")
         ioHost.Run("dblclick 38 BinAlloc 1", "click 1")
         Assert.Equal({"1,103,4"}, ioHost.Records("@B3DOC3", "U_ItemLine", "U_BinEntry", "U_Quantity"))
     End Sub

@@ -87,4 +87,17 @@ Public Class TestHost
         Dim loDbds As DBDataSource = Form.DataSources.DBDataSources.Item(lsTable)
         Return Enumerable.Range(0, loDbds.Size).Select(Function(r) String.Join(",", laFields.Select(Function(f) loDbds.GetValue(f, r)))).ToArray()
     End Function
+
+    ''' <summary>Fills a DBDataSource of the active form from its first record on: lsFields and each row are "a,b,..." text.</summary>
+    Public Sub SetRecords(ByVal lsTable As String, ByVal lsFields As String, ParamArray laRows() As String)
+        Dim loDbds As DBDataSource = Form.DataSources.DBDataSources.Item(lsTable)
+        Dim laFields As String() = lsFields.Split(","c)
+        For liRow As Integer = 0 To laRows.Length - 1
+            If liRow > 0 Then loDbds.InsertRecord(liRow)
+            Dim laValues As String() = laRows(liRow).Split(","c)
+            For i As Integer = 0 To laFields.Length - 1
+                loDbds.SetValue(laFields(i), liRow, laValues(i))
+            Next
+        Next
+    End Sub
 End Class
