@@ -18,7 +18,7 @@ Partial Public Class B3S030
 		ioListFormRegedKeyMapping = New SortedList(Of String, List(Of String))
 	End Sub
 
-	Private Sub B3S010_On_InvokeMethod(ByVal MethodName As String, ByVal Params() As Object, ByRef Result As Object) Handles Me.On_InvokeMethod
+	Private Sub B3S030_On_InvokeMethod(ByVal MethodName As String, ByVal Params() As Object, ByRef Result As Object) Handles Me.On_InvokeMethod
 		Select Case MethodName
 			Case "B3_RegForBatchOrBin"					'注册考虑到批次/库位的凭证
 				' Exactly one parameter is accepted: either an ItemLocation or its XML form.
@@ -91,7 +91,7 @@ Partial Public Class B3S030
 		End Select
 	End Sub
 
-	Private Sub B3S020_On_Item_Event(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles Me.On_Item_Event
+	Private Sub B3S030_On_Item_Event(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles Me.On_Item_Event
 		If ioListFormRegedKeyMapping.ContainsKey(MyForm.UniqueID) Then
 			Dim loItemLocation As B3070.ItemLocation
 			For Each lsKey As String In ioListFormRegedKeyMapping(MyForm.UniqueID)

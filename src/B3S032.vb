@@ -153,7 +153,7 @@ Public NotInheritable Class B3S032
     ''' Update mode is turned back into OK mode, so this dialog never shows pending changes.
     ''' Results reach the father only through the OK button.
     ''' </summary>
-    Private Sub B3S031_On_Form_ModeChange(ByVal BeforeAction As Boolean, ByVal Mode As BoFormMode, ByRef BubbleEvent As Boolean) Handles Me.On_Form_ModeChange
+    Private Sub B3S032_On_Form_ModeChange(ByVal BeforeAction As Boolean, ByVal Mode As BoFormMode, ByRef BubbleEvent As Boolean) Handles Me.On_Form_ModeChange
         If Not BeforeAction AndAlso Mode = BoFormMode.fm_UPDATE_MODE Then
             MyForm.Mode = BoFormMode.fm_OK_MODE
         End If

@@ -55,7 +55,7 @@ Public NotInheritable Class B3S033
     Public Sub New()
     End Sub
 
-    Private Sub B3S022_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As boUIExt.FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
+    Private Sub B3S033_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As boUIExt.FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
         If BeforeAction Then Return
 
         ioBtn_Select = Me.GetItemSpecific("Select")
@@ -92,7 +92,7 @@ Public NotInheritable Class B3S033
 
     End Sub
 
-    Private Sub B3S022_On_Form_Resize(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Resize
+    Private Sub B3S033_On_Form_Resize(ByVal FormUID As String, ByVal pVal As boUIExt.ItemEvent, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Resize
         ' Resize can arrive before On_Form_Create has bound the items; the OK button is checked as
         ' the sign for all of them.
         If pVal.BeforeAction OrElse ioBtn_OK Is Nothing Then Return

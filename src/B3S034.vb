@@ -44,7 +44,7 @@ Public NotInheritable Class B3S034
 
     Private ioItemLocation As ItemLocation
 
-    Private Sub B3S012_On_Form_Create( _
+    Private Sub B3S034_On_Form_Create( _
         ByVal BeforeAction As Boolean, _
         ByVal CreationParam As FormCreationParams, _
         ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
@@ -83,7 +83,7 @@ Public NotInheritable Class B3S034
 
     End Sub
 
-    Private Sub B3S012_On_Form_Resize( _
+    Private Sub B3S034_On_Form_Resize( _
         ByVal FormUID As String, _
         ByVal pVal As ItemEvent, _
         ByRef BubbleEvent As Boolean) Handles Me.On_Form_Resize
@@ -238,7 +238,7 @@ Public NotInheritable Class B3S034
         End If
     End Sub
 
-    Private Sub B3S032_On_InvokeMethod(ByVal MethodName As String, ByVal Params() As Object, ByRef Result As Object) _
+    Private Sub B3S034_On_InvokeMethod(ByVal MethodName As String, ByVal Params() As Object, ByRef Result As Object) _
         Handles Me.On_InvokeMethod
 
         Select Case MethodName

@@ -14,7 +14,7 @@ Public Class B3S040
 #Region "事件"
 
 
-	Private Sub B3S010_On_Form_Create(BeforeAction As Boolean, CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
+	Private Sub B3S040_On_Form_Create(BeforeAction As Boolean, CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
 		If BeforeAction = False Then
 			If Not MyForm.BusinessObject Is Nothing AndAlso MyForm.BusinessObject.ObjectType <> BoObjectType.NONE Then
 				'单据主表为分支表
@@ -84,7 +84,7 @@ Public Class B3S040
 		End If
 	End Sub
 
-	Private Sub B3S050_On_Form_ModeChange(BeforeAction As Boolean, Mode As BoFormMode, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_ModeChange
+	Private Sub B3S040_On_Form_ModeChange(BeforeAction As Boolean, Mode As BoFormMode, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_ModeChange
 		If BeforeAction = False Then
 			' A new document starts empty, so the branch is set again here. This runs only
 			' when the combo was made visible on create, and only when a branch was actually
