@@ -199,9 +199,9 @@ Partial Public Class B3S030
 	''' </summary>
 	Private Function NeedBatchOrBin(ByRef loForm As boUIExt.Form, ByVal lsRegKey As String) As Boolean
 		Dim lbNeed As Boolean = False
-		Dim lsReturnType As Object = loForm.InvokeMethod("B3_NeedBatchOrBin", {lsRegKey})
-		If lsReturnType IsNot Nothing AndAlso lbNeed.GetType Is lsReturnType.GetType Then
-			lbNeed = CBool(lsReturnType)
+		Dim loResult As Object = loForm.InvokeMethod("B3_NeedBatchOrBin", {lsRegKey})
+		If loResult IsNot Nothing AndAlso lbNeed.GetType Is loResult.GetType Then
+			lbNeed = CBool(loResult)
 		End If
 		Return lbNeed
 		
@@ -245,9 +245,9 @@ Partial Public Class B3S030
 		Dim tempNumPerMsr As Decimal
 		Dim tempKey, tempBatchKey, tempBinKey, tempActKey As String
 		If ioListFormRegedKeyMapping.ContainsKey(MyForm.UniqueID) Then
-			For Each loStr As String In ioListFormRegedKeyMapping(MyForm.UniqueID)
+			For Each lsRegKey As String In ioListFormRegedKeyMapping(MyForm.UniqueID)
 				Dim loItemLocation As B3070.ItemLocation
-				loItemLocation = ioListRegedItemLocation(loStr)
+				loItemLocation = ioListRegedItemLocation(lsRegKey)
 				'不检查
 				If loItemLocation.QtyCheck = False Then
 					Continue For
@@ -965,10 +965,10 @@ Partial Public Class B3S030
 	''' quantities in loDt_SqlBin so later calls only see what is left. Any amount that no bin
 	''' can cover is left unallocated without notice.
 	''' </summary>
-	Private Sub AutoAllocBin(ByVal loItemLocation As B3070.ItemLocation, ByVal loDt_SqlBin As boUIExt.DataTable, ByVal lsKey As String, ByVal ldBatchQty As Decimal, ByVal lsDistNumber As String, ByVal lsItemLine As Integer, ByVal lsObjType As String)
+	Private Sub AutoAllocBin(ByVal loItemLocation As B3070.ItemLocation, ByVal loDt_SqlBin As boUIExt.DataTable, ByVal lsKey As String, ByVal ldBatchQty As Decimal, ByVal lsDistNumber As String, ByVal liItemLine As Integer, ByVal lsObjType As String)
 		Dim lsSqlWhere As String							'sql条件
 		Dim lsItemCode, lsItemVer, lsLocCode As String          '行中物料代码，物料版本，仓库代码
-		Dim liArr() As String                    				'分割key字符串的数组
+		Dim lsArr() As String                    				'分割key字符串的数组
 		Dim liRowSel As List(Of Integer)         				'选中的行
 		Dim new_iRow As Integer                     			'库位的新行
 		Dim tempQty, tempBinQty As Decimal          			'库位小于批次数量，临时分配数量
@@ -983,10 +983,10 @@ Partial Public Class B3S030
 			dtBin = GetDataTable(loItemLocation.BinLocation.DtBinUid)
 		End If
 
-		liArr = lsKey.Split(",")
-		lsItemCode = liArr(0)
-		lsItemVer = liArr(1)
-		lsLocCode = liArr(2)
+		lsArr = lsKey.Split(",")
+		lsItemCode = lsArr(0)
+		lsItemVer = lsArr(1)
+		lsLocCode = lsArr(2)
 
 		' An empty lsDistNumber matches only bin stock rows whose DistNumber is empty.
 		lsSqlWhere = "[ItemCode]=""" + lsItemCode + """ and [ItemVer]=""" + lsItemVer + """ and [LocCode]=""" + lsLocCode + """ and [DistNumber]=""" + lsDistNumber + """ and [Quantity] > 0"
@@ -999,7 +999,7 @@ Partial Public Class B3S030
 			' Bin rows are appended, so the new row is the last one.
 			DbDtMethods.InsertRecord(dbdsBin, dtBin, DbDtMethods.GetSize(dbdsBin, dtBin))
 			new_iRow = DbDtMethods.GetSize(dbdsBin, dtBin) - 1
-			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemLineColUid, new_iRow, lsItemLine)
+			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemLineColUid, new_iRow, liItemLine)
 			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.BinEntryUid, new_iRow, loDt_SqlBin.GetValue("BinEntry", liRowSel(0)))
 			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.DistNumberColUid, new_iRow, lsDistNumber)
 			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ObjTypeColUid, new_iRow, lsObjType)

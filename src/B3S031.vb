@@ -606,7 +606,7 @@ Public NotInheritable Class B3S031
         Dim ldcOpenQty As Decimal
         Decimal.TryParse(GetValueStr(ioDt_AvaBatch, "OpenQty"), ldcOpenQty)
 
-        Dim ldcQuantiy1 As Decimal
+        Dim ldcQuantity1 As Decimal
         Dim ldcAllocQty As Decimal
         Dim ldcUomRate As Decimal
         Dim ldcQuantity2Current As Decimal
@@ -616,12 +616,12 @@ Public NotInheritable Class B3S031
 
         ' The reverse direction, e.g. 2 × 6 = 12. A rate of 0 makes SelectQty 0, which always
         ' passes the checks below.
-        ldcQuantiy1 = ldcQuantity2Current * ldcUomRate
+        ldcQuantity1 = ldcQuantity2Current * ldcUomRate
 
-        If ldcQuantiy1 > ldcOpenQty Then Throw New UIException("B3", "B3S031", "批次 %0 分配数量不能大于可用数量！", {GetValueStr(ioDt_AvaBatch, "DistNumber")})
-        If ldcQuantiy1 > ldcOpenQty - ldcAllocQty Then Throw New UIException("B3", "B3S031", "批次 %0 中有 %1 已经被另一个销售订单占用，不能分配！", {GetValueStr(ioDt_AvaBatch, "DistNumber"), ldcAllocQty.ToString})
+        If ldcQuantity1 > ldcOpenQty Then Throw New UIException("B3", "B3S031", "批次 %0 分配数量不能大于可用数量！", {GetValueStr(ioDt_AvaBatch, "DistNumber")})
+        If ldcQuantity1 > ldcOpenQty - ldcAllocQty Then Throw New UIException("B3", "B3S031", "批次 %0 中有 %1 已经被另一个销售订单占用，不能分配！", {GetValueStr(ioDt_AvaBatch, "DistNumber"), ldcAllocQty.ToString})
 
-        ioDt_AvaBatch.SetValue("SelectQty", ldcQuantiy1.ToString)
+        ioDt_AvaBatch.SetValue("SelectQty", ldcQuantity1.ToString)
         ioMtx_20.SetLineData(pVal.Row)
       End If
     End If
@@ -691,7 +691,7 @@ Public NotInheritable Class B3S031
     Dim liRow As Integer
     Dim lsItemCode As String
     Dim lsItemVer As String
-    Dim lsColor As String
+    Dim lsObjType As String
     Dim lsLocCode As String
     Dim lsDistNumber As String
     Dim lsColumnName As String
@@ -761,11 +761,11 @@ Public NotInheritable Class B3S031
     ' Walks the father's bin rows from the end because RemoveRecord may delete the current row.
     ' Going downward keeps the indexes still to visit unchanged.
     For liRow = DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin) - 1 To 0 Step -1
-      lsColor = DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ObjTypeColUid, liRow)
+      lsObjType = DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ObjTypeColUid, liRow)
 
       ' Only rows of batch type are read or sent. Bin rows of other object types in the father's
       ' source are left untouched.
-      If lsColor = B3_SnBObjType.Batch Then
+      If lsObjType = B3_SnBObjType.Batch Then
         Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.QuantityColUid, liRow), ldcQty)
         Integer.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ItemLineColUid, liRow), liItemLine)
         Integer.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.BinEntryUid, liRow), liBinEntry)
@@ -821,7 +821,7 @@ Public NotInheritable Class B3S031
         ' A bin row whose ItemLine matches no detail line is neither sent nor removed. It stays
         ' in the father's source as it was.
         If String.IsNullOrEmpty(lsItemCode) = False Then
-          totalInsert_DBDS &= String.Format(lsInsertStr_DBDS, lsItemCode, lsItemVer, lsLocCode, liItemLine.ToString(), lsDistNumber, liBinEntry.ToString(), ldcQty.ToString(), lsType, liBsEntry.ToString(), liBsLine.ToString(), lsColor)
+          totalInsert_DBDS &= String.Format(lsInsertStr_DBDS, lsItemCode, lsItemVer, lsLocCode, liItemLine.ToString(), lsDistNumber, liBinEntry.ToString(), ldcQty.ToString(), lsType, liBsEntry.ToString(), liBsLine.ToString(), lsObjType)
           lsKey = liItemLine.ToString() & "," & lsDistNumber
           If loSlBinAlloc.ContainsKey(lsKey) Then
             loSlBinAlloc(lsKey) += ldcQty
@@ -843,9 +843,9 @@ GoNext:
     ' The other modes ask the stored procedure for the details.
     If ioItemLocation.FormOpType = B3_FormOpType.NewBtchBin Then
       For liRow = DbDtMethods.GetSize(ioDbds_Batch, ioDt_Batch) - 1 To 0 Step -1
-        lsColor = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ObjTypeColUid, liRow)
+        lsObjType = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ObjTypeColUid, liRow)
 
-        If lsColor = B3_SnBObjType.Batch Then
+        If lsObjType = B3_SnBObjType.Batch Then
           Integer.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ItemLineColUid, liRow), liItemLine)
           lsDistNumber = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.DistNumberColUid, liRow)
 
@@ -938,9 +938,9 @@ GoNext_Batch:
       lsInsertStr_DBDS = "<Row><ItemCode>{0}</ItemCode><ItemVer>{1}</ItemVer><LocCode>{2}</LocCode><ItemLine>{3}</ItemLine><DistNumber>{4}</DistNumber><SelectQty>{5}</SelectQty><SelectQty2>{6}</SelectQty2><BinAlloc>{7}</BinAlloc><BaseType>{8}</BaseType><BaseEntry>{9}</BaseEntry><BaseLine>{10}</BaseLine><ObjType>{11}</ObjType></Row>" & vbCrLf
 
       For liRow = DbDtMethods.GetSize(ioDbds_Batch, ioDt_Batch) - 1 To 0 Step -1
-        lsColor = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ObjTypeColUid, liRow)
+        lsObjType = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ObjTypeColUid, liRow)
 
-        If lsColor = B3_SnBObjType.Batch Then
+        If lsObjType = B3_SnBObjType.Batch Then
           Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.QuantityColUid, liRow), ldcQty)
           If String.IsNullOrEmpty(ioItemLocation.BatchLocation.Quantity2ColUid) = False Then Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.Quantity2ColUid, liRow), ldcQuantity2)
           Integer.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ItemLineColUid, liRow), liItemLine)
@@ -996,7 +996,7 @@ GoNext_Batch:
             Else
               ldcBinAlloc = 0
             End If
-            totalInsert_DBDS &= String.Format(lsInsertStr_DBDS, lsItemCode, lsItemVer, lsLocCode, liItemLine.ToString(), lsDistNumber, ldcQty.ToString(), ldcQuantity2.ToString, ldcBinAlloc.ToString(), lsType, liBsEntry.ToString(), liBsLine.ToString(), lsColor)
+            totalInsert_DBDS &= String.Format(lsInsertStr_DBDS, lsItemCode, lsItemVer, lsLocCode, liItemLine.ToString(), lsDistNumber, ldcQty.ToString(), ldcQuantity2.ToString, ldcBinAlloc.ToString(), lsType, liBsEntry.ToString(), liBsLine.ToString(), lsObjType)
           End If
         End If
 GoNext_Batch2:
@@ -1386,13 +1386,13 @@ GoNext_Batch2:
     Dim loRedundantRow As List(Of Integer)
     Dim ldcOpen As Decimal
 
-    Dim liTotal As Decimal
+    Dim ldcDocQuan As Decimal
     Dim liLEnd As Integer
 
     Dim ldcUOMValue As Decimal
     Dim ldcTotal As Decimal
 
-    Dim lsColumName As String
+    Dim lsColumnName As String
 
     Dim loDt_Sql As DataTable
     loDt_Sql = GetDataTable("B3_Sql")
@@ -1400,7 +1400,7 @@ GoNext_Batch2:
 
     MyForm.FreezeForm(Sub()
                         ioDt_ItemDetail.Rows.Offset = ioMtx_10.ActiveRow - 1
-                        Decimal.TryParse(GetValueStr(ioDt_ItemDetail, "DocQuan"), liTotal)
+                        Decimal.TryParse(GetValueStr(ioDt_ItemDetail, "DocQuan"), ldcDocQuan)
 
                         lsBinActivate = GetValueStr(ioDt_ItemDetail, "BinActivat")
                         lsItemCode = GetValueStr(ioDt_ItemDetail, "ItemCode")
@@ -1430,8 +1430,8 @@ GoNext_Batch2:
                           ' and 6 already chosen, a request of 7 becomes 4. Once the total is
                           ' reached, every later selected row gets 0 and only has its SelectQty
                           ' reset.
-                          If ldcTotal + ldcSelectQty > liTotal Then
-                            ldcSelectQty = liTotal - ldcTotal
+                          If ldcTotal + ldcSelectQty > ldcDocQuan Then
+                            ldcSelectQty = ldcDocQuan - ldcTotal
                           End If
 
                           If ldcSelectQty > 0 Then
@@ -1484,8 +1484,8 @@ GoNext_Batch2:
                               ioDt_SelectBtch.SetValue("ObjType", B3_SnBObjType.Batch)
 
                               '创建新记录时从可用批次中拷贝自定义表字段
-                              For Each lsColumName In ioCUFDList
-                                ioDt_SelectBtch.SetValue(lsColumName, GetValueStr(ioDt_AvaBatch, lsColumName))
+                              For Each lsColumnName In ioCUFDList
+                                ioDt_SelectBtch.SetValue(lsColumnName, GetValueStr(ioDt_AvaBatch, lsColumnName))
                               Next
 
                               ioList_SelectedBatch.Add(lsKey, ioDt_SelectBtch.Rows.Offset)
@@ -1520,7 +1520,7 @@ GoNext_Batch2:
 
                         ' The item row's open quantity is DocQuan minus the total chosen. For
                         ' example, 10 − 6 = 4.
-                        ioDt_ItemDetail.SetValue("OpenQty", Convert.ToString(liTotal - ldcTotal))
+                        ioDt_ItemDetail.SetValue("OpenQty", Convert.ToString(ldcDocQuan - ldcTotal))
                         ioDt_ItemDetail.SetValue("TotalCreat", ldcTotal.ToString())
                         ioDt_ItemDetail.SetValue("TotalObj", ioDt_SelectBtch.Rows.Count)
 
@@ -1554,7 +1554,7 @@ GoNext_Batch2:
     Dim loSelect As New List(Of Integer)
 
     Dim liItemLine As Integer
-    Dim liSelectQty As Decimal
+    Dim ldcSelectQty As Decimal
 
     Dim liSelectQty2 As Decimal
 
@@ -1566,8 +1566,8 @@ GoNext_Batch2:
     Dim ldcOpenQty As Decimal
     Dim lsCondition As String
 
-    Dim liTotal As Decimal
-    Dim liItem As Decimal
+    Dim ldcDocQuan As Decimal
+    Dim ldcTotal As Decimal
 
     MyForm.FreezeForm(Sub()
                         liRow = ioMtx_30.GetNextSelectedRow(0, BoOrderType.ot_RowOrder)
@@ -1584,7 +1584,7 @@ GoNext_Batch2:
                         For liSel As Integer = loSelect.Count - 1 To 0 Step -1
                           ioDt_SelectBtch.Rows.Offset = loSelect(liSel)
 
-                          Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty"), liSelectQty)
+                          Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty"), ldcSelectQty)
                           Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty2"), liSelectQty2)
                           lsDistNumber = GetValueStr(ioDt_SelectBtch, "DistNumber")
 
@@ -1593,14 +1593,14 @@ GoNext_Batch2:
                           If liSelectRow > -1 Then
                             ioDt_AvaBatch.Rows.Offset = liSelectRow
                             Decimal.TryParse(GetValueStr(ioDt_AvaBatch, "OpenQty"), ldcOpenQty)
-                            ldcOpenQty += liSelectQty
+                            ldcOpenQty += ldcSelectQty
                             ioDt_AvaBatch.SetValue("OpenQty", ldcOpenQty.ToString())
                           Else
                             '可选分配查询无记录，则创建新记录
                             ioDt_AvaBatch.Rows.Add(1, True)
 
                             ioDt_AvaBatch.SetValue("DistNumber", GetValueStr(ioDt_SelectBtch, "DistNumber"))
-                            ioDt_AvaBatch.SetValue("OpenQty", liSelectQty.ToString())
+                            ioDt_AvaBatch.SetValue("OpenQty", ldcSelectQty.ToString())
                             ioDt_AvaBatch.SetValue("SelectQty", "0")
                             ioDt_AvaBatch.SetValue("OnHand", GetValueStr(ioDt_SelectBtch, "OnHand"))
                             ioDt_AvaBatch.SetValue("MnfSerial", GetValueStr(ioDt_SelectBtch, "MnfSerial"))
@@ -1643,16 +1643,16 @@ GoNext_Batch2:
 
                         ' Totals are recomputed from the rows that remain rather than adjusted,
                         ' so they stay correct whatever was removed.
-                        liItem = 0
+                        ldcTotal = 0
                         For liRec As Integer = 0 To ioDt_SelectBtch.Rows.Count - 1
-                          Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty", liRec), liSelectQty)
-                          liItem += liSelectQty
+                          Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty", liRec), ldcSelectQty)
+                          ldcTotal += ldcSelectQty
                         Next
 
                         ioDt_ItemDetail.Rows.Offset = ioMtx_10.ActiveRow - 1
-                        Decimal.TryParse(GetValueStr(ioDt_ItemDetail, "DocQuan"), liTotal)
-                        ioDt_ItemDetail.SetValue("OpenQty", Convert.ToString(liTotal - liItem))
-                        ioDt_ItemDetail.SetValue("TotalCreat", liItem.ToString)
+                        Decimal.TryParse(GetValueStr(ioDt_ItemDetail, "DocQuan"), ldcDocQuan)
+                        ioDt_ItemDetail.SetValue("OpenQty", Convert.ToString(ldcDocQuan - ldcTotal))
+                        ioDt_ItemDetail.SetValue("TotalCreat", ldcTotal.ToString)
                         ioDt_ItemDetail.SetValue("TotalObj", ioDt_SelectBtch.Rows.Count)
                         ioMtx_10.SetLineData(ioMtx_10.ActiveRow)
 
@@ -1818,11 +1818,11 @@ GoNext_Batch2:
     ' Bin quantities taken by other lines of the same item and version are summed per
     ' "batch,bin" and sent to the procedure. This keeps two lines from being given the same
     ' stock twice.
-    Dim liKvps() As Integer = ioDt_BinResult.SelectRecords("[ItemCode]=""" & lsItemCode & """ and [ItemVer]=""" & lsItemVer & """ and [ItemLine]<>" & liItemLine.ToString)
+    Dim liRecords() As Integer = ioDt_BinResult.SelectRecords("[ItemCode]=""" & lsItemCode & """ and [ItemVer]=""" & lsItemVer & """ and [ItemLine]<>" & liItemLine.ToString)
     Dim liIndex As Integer = 0
     Dim liRec As Integer
-    While liIndex < liKvps.Length
-      liRec = liKvps(liIndex)
+    While liIndex < liRecords.Length
+      liRec = liRecords(liIndex)
       lsDistNumber = GetValueStr(ioDt_BinResult, "DistNumber", liRec)
       Decimal.TryParse(GetValueStr(ioDt_BinResult, "SelectQty", liRec), ldcTemQty)
       Integer.TryParse(GetValueStr(ioDt_BinResult, "BinEntry", liRec), liBinEntry)

@@ -52,22 +52,22 @@ Public NotInheritable Class B3S032
                 from CUFD t10, [@A0000] t11
                 where t10.TableID = 'OBTN' and t11.Code <> 'B3' and t10.AliasID <> 'M0_ItemVer' and t10.AliasID like t11.Code + '%'"
 
-            Dim ioDt_Temp As DataTable = DataTable.GetDataTable(False)
+            Dim loDt_Temp As DataTable = DataTable.GetDataTable(False)
             Try
-                ioDt_Temp.ExecuteQuery(lsSql)
+                loDt_Temp.ExecuteQuery(lsSql)
 
                 Dim lsColXml As String = ""
 
-                If Not ioDt_Temp.IsEmpty Then
-                    For liIndex As Integer = 0 To ioDt_Temp.Rows.Count - 1
+                If Not loDt_Temp.IsEmpty Then
+                    For liIndex As Integer = 0 To loDt_Temp.Rows.Count - 1
                         'BinLotCode_2 , Bin分配批次扩充字段处理
-                        lsColXml += "<column uid=""U_F" + Convert.ToString(ioDt_Temp.GetValue("FieldID", liIndex)) +
-                                              """ type=""16"" title=""" + ioDt_Temp.GetValue("Descr", liIndex) +
+                        lsColXml += "<column uid=""U_F" + Convert.ToString(loDt_Temp.GetValue("FieldID", liIndex)) +
+                                              """ type=""16"" title=""" + loDt_Temp.GetValue("Descr", liIndex) +
                                               """ description="""" visible=""1"" AffectsFormMode=""1"" width=""80"" " +
                                               "disp_desc=""0"" editable=""1"" right_just=""0"" val_on=""Y"" val_off=""N"" " +
                                               "backcolor=""-1"" forecolor=""-1"" text_style=""0"" font_size=""-1"" sortable=""1"">
                                                   <databind>
-                                                    <DataTable UniqueId=""NewBatch"" ColumnUID=""U_" + ioDt_Temp.GetValue("AliasID", liIndex) + """/>
+                                                    <DataTable UniqueId=""NewBatch"" ColumnUID=""U_" + loDt_Temp.GetValue("AliasID", liIndex) + """/>
                                                   </databind>
                                                   <ExtendedObject/>
                                                 </column>" + vbNewLine
@@ -82,7 +82,7 @@ Public NotInheritable Class B3S032
                 Throw ex
             Finally
                 ' The temporary table is cleared even when the query fails.
-                ioDt_Temp.Clear()
+                loDt_Temp.Clear()
             End Try
         End If
 
@@ -553,14 +553,14 @@ Public NotInheritable Class B3S032
         Dim lsItemCode As String
         Dim lsItemVer As String
         Dim lsLocCode As String
-        Dim lsCondition As String
+        Dim lsSql As String
         Dim lsBaseType As String
         Dim liBaseEntry As Integer
         Dim liBaseLine As Integer
-        Dim lsOrderCon As String
-        Dim lsRecCond As String
+        Dim lsXmlRowDataStr As String
+        Dim lsXmlRowTmp As String
         Dim lsQtyKey As String
-        Dim lsKey As String
+        Dim lsDistNumber As String
         Dim lsObjType As String
         Dim lnBinQuan As Decimal
         Dim lnCreateQuan As Decimal
@@ -610,9 +610,9 @@ Public NotInheritable Class B3S032
         End If
 
         ioDt_BinResult.Rows.Clear()
-        lsOrderCon = String.Empty
+        lsXmlRowDataStr = String.Empty
 
-        lsRecCond = "<Row><ItemCode>{0}</ItemCode><ItemVer>{1}</ItemVer><LocCode>{2}</LocCode><ItemLine>{3}</ItemLine><DistNumber>{4}</DistNumber><BinEntry>{5}</BinEntry>" +
+        lsXmlRowTmp = "<Row><ItemCode>{0}</ItemCode><ItemVer>{1}</ItemVer><LocCode>{2}</LocCode><ItemLine>{3}</ItemLine><DistNumber>{4}</DistNumber><BinEntry>{5}</BinEntry>" +
                     "<CreatedQty>{6}</CreatedQty><BaseType>{7}</BaseType><BaseEntry>{8}</BaseEntry><BaseLine>{9}</BaseLine><ObjType>{10}</ObjType></Row>" + vbNewLine
 
         ' This loop runs backwards because RemoveRecord on a stale row would shift the indices
@@ -623,7 +623,7 @@ Public NotInheritable Class B3S032
                 Decimal.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.QuantityColUid, liIndex), lnBinQuan)
                 Integer.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ItemLineColUid, liIndex), liItemLine)
                 Integer.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.BinEntryUid, liIndex), liBinEntry)
-                lsKey = DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.DistNumberColUid, liIndex)
+                lsDistNumber = DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.DistNumberColUid, liIndex)
 
                 'Condition Check Start
                 liRow = 1
@@ -691,9 +691,9 @@ Public NotInheritable Class B3S032
                 ' A bin row whose ItemLine matches no detail row keeps an empty item code. It
                 ' is neither sent to the procedure nor counted, and it is not removed either.
                 If Not String.IsNullOrEmpty(lsItemCode) Then
-                    lsOrderCon += String.Format(lsRecCond, lsItemCode, lsItemVer, lsLocCode, liItemLine.ToString, lsKey, liBinEntry.ToString, lnBinQuan.ToString, lsBaseType, liBaseEntry.ToString, liBaseLine.ToString, lsObjType)
+                    lsXmlRowDataStr += String.Format(lsXmlRowTmp, lsItemCode, lsItemVer, lsLocCode, liItemLine.ToString, lsDistNumber, liBinEntry.ToString, lnBinQuan.ToString, lsBaseType, liBaseEntry.ToString, liBaseLine.ToString, lsObjType)
 
-                    lsQtyKey = liItemLine.ToString + "," + lsKey
+                    lsQtyKey = liItemLine.ToString + "," + lsDistNumber
                     If loSortedBinQtyList.ContainsKey(lsQtyKey) Then
                         loSortedBinQtyList.Item(lsQtyKey) += lnBinQuan
                     Else
@@ -704,9 +704,9 @@ Public NotInheritable Class B3S032
         Next
 
         '获取Bin-CreatedBatch信息
-        lsCondition = String.Format("exec B3_BtchBin_GetSelectedBinDtlForCreate '{0}'", EscapeSql(lsOrderCon))
+        lsSql = String.Format("exec B3_BtchBin_GetSelectedBinDtlForCreate '{0}'", EscapeSql(lsXmlRowDataStr))
 
-        ioDt_BinResult.ExecuteQuery(lsCondition)
+        ioDt_BinResult.ExecuteQuery(lsSql)
 
         ' An empty result is cleared so that no blank row is taken as a bin allocation.
         If ioDt_BinResult.IsEmpty Then
@@ -721,7 +721,7 @@ Public NotInheritable Class B3S032
         For liIndex As Integer = DbDtMethods.GetSize(ioDbds_Batch, ioDt_Batch) - 1 To 0 Step -1
             If DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ObjTypeColUid, liIndex) = B3_SnBObjType.Batch Then
                 Integer.TryParse(DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.ItemLineColUid, liIndex), liItemLine)
-                lsKey = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.DistNumberColUid, liIndex)
+                lsDistNumber = DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.DistNumberColUid, liIndex)
 
                 'Condition Check Start
                 liRow = 1
@@ -782,11 +782,11 @@ Public NotInheritable Class B3S032
                 ioDt_BtchResult.Rows.Add(1, True)
 
                 ioDt_BtchResult.SetValue("ItemLine", liItemLine.ToString)
-                ioDt_BtchResult.SetValue("DistNumber", lsKey)
+                ioDt_BtchResult.SetValue("DistNumber", lsDistNumber)
                 ioDt_BtchResult.SetValue("Quantity", DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, ioItemLocation.BatchLocation.QuantityColUid, liIndex))
 
                 '批次已分配数量(in Bin)
-                lsQtyKey = liItemLine.ToString + "," + lsKey
+                lsQtyKey = liItemLine.ToString + "," + lsDistNumber
                 If loSortedBinQtyList.ContainsKey(lsQtyKey) Then
                     lnCreateQuan = loSortedBinQtyList.Item(lsQtyKey)
                 Else
@@ -843,13 +843,13 @@ Public NotInheritable Class B3S032
                 ioDt_BtchResult.SetValue("BaseLine", liBaseLine.ToString)
 
                 'Get batch userfields.
-                Dim stColumnName As String
+                Dim lsColumnName As String
                 ' User fields are taken from the NewBatch column list, which includes the
                 ' generated columns, and only when the father's source has the same field.
                 For liColIndex As Integer = 0 To ioDt_NewBatch.Columns.Count - 1
-                    stColumnName = ioDt_NewBatch.Columns.Item(liColIndex).Name
-                    If stColumnName.StartsWith("U_") AndAlso DbDtMethods.FieldExists(ioDbds_Batch, ioDt_Batch, stColumnName) Then
-                        ioDt_BtchResult.SetValue(stColumnName, DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, stColumnName, liIndex))
+                    lsColumnName = ioDt_NewBatch.Columns.Item(liColIndex).Name
+                    If lsColumnName.StartsWith("U_") AndAlso DbDtMethods.FieldExists(ioDbds_Batch, ioDt_Batch, lsColumnName) Then
+                        ioDt_BtchResult.SetValue(lsColumnName, DbDtMethods.GetValue(ioDbds_Batch, ioDt_Batch, lsColumnName, liIndex))
                     End If
                 Next
             End If
@@ -904,7 +904,7 @@ Public NotInheritable Class B3S032
         Dim lsBaseType As String
         Dim liBaseEntry As Integer
         Dim liBaseLine As Integer
-        Dim lsRecCond As String
+        Dim lsXmlRowTmp As String
         Dim lsFrmLocCode As String
 
         'Get AllocedQuantity&TotalObjects for every Item.
@@ -935,7 +935,7 @@ Public NotInheritable Class B3S032
 
         lsSql = String.Empty
 
-        lsRecCond = "<Row><LineId>{0}</LineId><ItemCode>{1}</ItemCode><ItemVer>{2}</ItemVer><LocCode>{3}</LocCode><Quantity>{4}</Quantity>" +
+        lsXmlRowTmp = "<Row><LineId>{0}</LineId><ItemCode>{1}</ItemCode><ItemVer>{2}</ItemVer><LocCode>{3}</LocCode><Quantity>{4}</Quantity>" +
                     "<CreatedQty>{5}</CreatedQty><TotalObj>{6}</TotalObj><BaseType>{7}</BaseType><BaseEntry>{8}</BaseEntry><BaseLine>{9}</BaseLine>" +
                     "<FrmLocCode>{10}</FrmLocCode></Row>" + vbNewLine
 
@@ -1002,7 +1002,7 @@ Public NotInheritable Class B3S032
                     lsFrmLocCode = ""
                 End If
 
-                lsSql += String.Format(lsRecCond, ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, liRow), ioMtx_ItemDetail.GetValue(ioItemLocation.ItemCodeColUid, liRow), lsItemVer, ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, liRow), lnDocQuan.ToString, lnCreateQuan.ToString, liTotalNum.ToString, lsBaseType, liBaseEntry.ToString, liBaseLine.ToString, lsFrmLocCode)
+                lsSql += String.Format(lsXmlRowTmp, ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, liRow), ioMtx_ItemDetail.GetValue(ioItemLocation.ItemCodeColUid, liRow), lsItemVer, ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, liRow), lnDocQuan.ToString, lnCreateQuan.ToString, liTotalNum.ToString, lsBaseType, liBaseEntry.ToString, liBaseLine.ToString, lsFrmLocCode)
             End If
         Next
 
@@ -1301,7 +1301,7 @@ Public NotInheritable Class B3S032
     End Sub
 
     Private Sub AutoSelectRowMtx10()
-        Dim liRowMtx20 As Integer
+        Dim liRowDetail As Integer
         Dim liRowMtx10 As Integer
         Dim liItemLine As Integer
         Dim liItemLine10 As Integer
@@ -1313,26 +1313,26 @@ Public NotInheritable Class B3S032
            ioMtx_10.GetNextSelectedRow(0, BoOrderType.ot_SelectionOrder) <= 0 Then
 
             '自动选择第一行
-            liRowMtx20 = ioMtx_ItemDetail.ActiveRow
-            If liRowMtx20 <= 0 Then
-                liRowMtx20 = 1
+            liRowDetail = ioMtx_ItemDetail.ActiveRow
+            If liRowDetail <= 0 Then
+                liRowDetail = 1
             Else
                 '查询与矩阵10行对应的行
-                Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, liRowMtx20), liItemLine)
+                Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, liRowDetail), liItemLine)
 
-                liRowMtx20 = 1
+                liRowDetail = 1
                 For liRowMtx10 = 1 To ioMtx_10.VisualRowCount
                     Integer.TryParse(ioMtx_10.GetValue("ItemLine", liRowMtx10), liItemLine10)
 
                     If liItemLine10 = liItemLine Then
-                        liRowMtx20 = liRowMtx10
+                        liRowDetail = liRowMtx10
                         Exit For
                     End If
                 Next
             End If
 
-            If Not ioMtx_10.IsRowSelected(liRowMtx20) Then
-                ioMtx_10.SelectRow(liRowMtx20, True, False)
+            If Not ioMtx_10.IsRowSelected(liRowDetail) Then
+                ioMtx_10.SelectRow(liRowDetail, True, False)
             End If
         End If
     End Sub

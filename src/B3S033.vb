@@ -770,7 +770,7 @@ Label_End_For:
             Dim llCurBinEntry As Integer
             Dim lsCurKey As String
             Dim lcSltOnHand As Decimal
-            Dim lltotlRows As List(Of Integer) = New List(Of Integer)
+            Dim loRedundantRow As List(Of Integer) = New List(Of Integer)
 
             ioDt_ItemDetail.Rows.Offset = ioMtx_10.ActiveRow - 1
             Decimal.TryParse(ExtMethods.GetValueStr(ioDt_ItemDetail, "DocQuan"), lcDocQty)
@@ -842,7 +842,7 @@ Label_End_For:
                     ' Only rows reaching exactly zero are collected. They are removed after the
                     ' loop so the offsets used inside it stay valid.
                     If lcCurOpenQty = 0 Then
-                        lltotlRows.Add(ioDt_AvaBin.Rows.Offset)
+                        loRedundantRow.Add(ioDt_AvaBin.Rows.Offset)
                     End If
 
                     lcTotalQty += lcSltQty
@@ -854,8 +854,8 @@ Label_End_For:
             Loop
             '记录 可用库存 中的 已经选择的库存 行   防止出现 前面的库存已经分配完了 
             '为什么要移除掉（已经分配光的库存）避免下次选择时反复计算
-            For X As Integer = lltotlRows.Count - 1 To 0 Step -1
-                ioDt_AvaBin.Rows.Remove(lltotlRows.Item(X))
+            For X As Integer = loRedundantRow.Count - 1 To 0 Step -1
+                ioDt_AvaBin.Rows.Remove(loRedundantRow.Item(X))
 
             Next
 
@@ -899,7 +899,7 @@ Label_End_For:
             Dim llBinEntry As Integer
             Dim lcSltQty As Decimal
             Dim lsDistNumber As String
-            Dim laAvaBrowIndex As Integer
+            Dim liAvaRowIndex As Integer
             Dim lcAvaOpenQty As Decimal
             Dim lsKey As String
             For X As Integer = laSltBinUnSelect.Count - 1 To 0 Step -1
@@ -911,9 +911,9 @@ Label_End_For:
                 ' A pick with no parseable bin entry is dropped without returning any quantity to
                 ' the available list.
                 If llBinEntry > 0 Then
-                    laAvaBrowIndex = ioDt_AvaBin.SelectRecord("[BinEntry]=" & llBinEntry.ToString)
-                    If laAvaBrowIndex > -1 Then
-                        ioDt_AvaBin.Rows.Offset = laAvaBrowIndex
+                    liAvaRowIndex = ioDt_AvaBin.SelectRecord("[BinEntry]=" & llBinEntry.ToString)
+                    If liAvaRowIndex > -1 Then
+                        ioDt_AvaBin.Rows.Offset = liAvaRowIndex
                         Decimal.TryParse(ExtMethods.GetValueStr(ioDt_AvaBin, "OpenQty"), lcAvaOpenQty)
                         lcAvaOpenQty += lcSltQty
                         ioDt_AvaBin.SetValue("OpenQty", lcAvaOpenQty.ToString())

@@ -170,7 +170,7 @@ Public NotInheritable Class B3S034
             Dim llDest As Integer
             Dim ldQuantity As Decimal
 
-            Dim lsRowFillter As String
+            Dim lsRowFilter As String
 
             ' This runs before the button's own processing, so edits still in Mtx_20 for the
             ' active row reach BinResult before anything is written to the parent.
@@ -184,17 +184,17 @@ Public NotInheritable Class B3S034
                 If DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin) = 1 AndAlso String.IsNullOrEmpty(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.BinCodeUid, 0)) Then
                     DbDtMethods.Clear(ioDbds_Bin, ioDt_Bin)
                 Else
-                    lsRowFillter = String.Format("[{0}]=""{1}""", ioItemLocation.BinLocation.ObjTypeColUid, ioItemLocation.BinLocation.ObjType)
+                    lsRowFilter = String.Format("[{0}]=""{1}""", ioItemLocation.BinLocation.ObjTypeColUid, ioItemLocation.BinLocation.ObjType)
                     ' For Create and Update, and for the new batches of one line (NewBin, IB),
                     ' removal is further limited to the item line in the first row of Mtx_10. Rows
                     ' of other item lines stay in the bin source.
                     If ioItemLocation.FormOpType = B3_FormOpType.Create OrElse ioItemLocation.FormOpType = B3_FormOpType.Update _
                         OrElse ioItemLocation.FormOpType = B3_FormOpType.NewBin OrElse ioItemLocation.FormOpType = B3_FormOpType.IB Then
-                        lsRowFillter = lsRowFillter & String.Format(" and [{0}]={1}", ioItemLocation.BinLocation.ItemLineColUid, ioMtx_10.GetValue("ItemLine", 1))
+                        lsRowFilter = lsRowFilter & String.Format(" and [{0}]={1}", ioItemLocation.BinLocation.ItemLineColUid, ioMtx_10.GetValue("ItemLine", 1))
                         Integer.TryParse(ioMtx_10.GetValue("ItemLine", 1), llOnlyLine)
                     End If
 
-                    DbDtMethods.RemoveRecords(ioDbds_Bin, ioDt_Bin, lsRowFillter)
+                    DbDtMethods.RemoveRecords(ioDbds_Bin, ioDt_Bin, lsRowFilter)
                 End If
 
                 ' Every row of BinResult is appended, not just the active line's, except where
@@ -572,26 +572,26 @@ Public NotInheritable Class B3S034
         Dim lsSql As String
         Dim lsUpdRowTemplate As String
 
-        Dim lioBinBomQty As SortedList(Of String, Decimal)
-        Dim lioBinBomTotal As SortedList(Of String, Integer)
+        Dim lioBinQty As SortedList(Of String, Decimal)
+        Dim lioBinTotal As SortedList(Of String, Integer)
 
-        Dim ldBomQty As Decimal
+        Dim ldDocQty As Decimal
         Dim ldSelectQty As Decimal
         Dim ldNumPerMsr As Decimal
-        Dim liBinBomTotal As Integer
+        Dim liBinTotal As Integer
         Dim llItemLine As Integer
         Dim liBaseEntry As Integer
         Dim liBaseLine As Integer
 
         Dim lsDistNumber As String
         Dim lsBaseType As String
-        Dim lsBomKey As String
+        Dim lsBinKey As String
         Dim lsItemCode As String
         '记录当前物料行，以及所绑定的批次的合计数
         Dim lsSlcRow As String
 
-        lioBinBomQty = New SortedList(Of String, Decimal)
-        lioBinBomTotal = New SortedList(Of String, Integer)
+        lioBinQty = New SortedList(Of String, Decimal)
+        lioBinTotal = New SortedList(Of String, Integer)
 
 
         For X As Integer = 0 To DbDtMethods.GetSize(ioDbds_Bin, ioDt_Bin) - 1
@@ -599,18 +599,18 @@ Public NotInheritable Class B3S034
             Integer.TryParse(DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.ItemLineColUid, X), llItemLine)
             lsDistNumber = DbDtMethods.GetValue(ioDbds_Bin, ioDt_Bin, ioItemLocation.BinLocation.DistNumberColUid, X)
 
-            lsBomKey = llItemLine.ToString() & "," & lsDistNumber
+            lsBinKey = llItemLine.ToString() & "," & lsDistNumber
 
-            If lioBinBomQty.ContainsKey(lsBomKey) Then
-                lioBinBomQty(lsBomKey) += ldSelectQty
+            If lioBinQty.ContainsKey(lsBinKey) Then
+                lioBinQty(lsBinKey) += ldSelectQty
             Else
-                lioBinBomQty.Add(lsBomKey, ldSelectQty)
+                lioBinQty.Add(lsBinKey, ldSelectQty)
             End If
 
-            If lioBinBomTotal.ContainsKey(lsBomKey) Then
-                lioBinBomTotal(lsBomKey) += 1
+            If lioBinTotal.ContainsKey(lsBinKey) Then
+                lioBinTotal(lsBinKey) += 1
             Else
-                lioBinBomTotal.Add(lsBomKey, 1)
+                lioBinTotal.Add(lsBinKey, 1)
             End If
         Next
 
@@ -627,11 +627,11 @@ Public NotInheritable Class B3S034
 
             If String.IsNullOrEmpty(lsItemCode) = False Then
                 Integer.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.LineIdColUid, X), llItemLine)
-                Decimal.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.QuantityColUid, X), ldBomQty)
+                Decimal.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.QuantityColUid, X), ldDocQty)
 
                 ' Lines with zero or negative quantity are left out, and so are batch lines
                 ' without a batch number.
-                If ldBomQty <= 0 Then
+                If ldDocQty <= 0 Then
                     Continue For
                 End If
 
@@ -639,7 +639,7 @@ Public NotInheritable Class B3S034
                     Decimal.TryParse(ioMtx_ItemDetail.GetValue(ioItemLocation.NumPerMsrColUid, X), ldNumPerMsr)
                     ' The line quantity is converted with the units-per-measure column, and a zero
                     ' factor counts as 1. For example, 4 × 12 = 48.
-                    ldBomQty = ldBomQty * IIf(ldNumPerMsr = 0, 1, ldNumPerMsr)
+                    ldDocQty = ldDocQty * IIf(ldNumPerMsr = 0, 1, ldNumPerMsr)
                 End If
 
                 If ioItemLocation.BinLocation.ObjType = B3_SnBObjType.Batch Then
@@ -652,16 +652,16 @@ Public NotInheritable Class B3S034
                 End If
 
                 lsSlcRow = llItemLine.ToString() & "," & lsDistNumber
-                If lioBinBomQty.ContainsKey(lsSlcRow) Then
-                    ldSelectQty = lioBinBomQty(lsSlcRow)
+                If lioBinQty.ContainsKey(lsSlcRow) Then
+                    ldSelectQty = lioBinQty(lsSlcRow)
                 Else
                     ldSelectQty = 0
                 End If
 
-                If lioBinBomTotal.ContainsKey(lsSlcRow) Then
-                    liBinBomTotal = lioBinBomTotal(lsSlcRow)
+                If lioBinTotal.ContainsKey(lsSlcRow) Then
+                    liBinTotal = lioBinTotal(lsSlcRow)
                 Else
-                    liBinBomTotal = 0
+                    liBinTotal = 0
                 End If
 
                 ' Here the base type column takes precedence over the fixed BsType.
@@ -693,9 +693,9 @@ Public NotInheritable Class B3S034
                      IIf(String.IsNullOrEmpty(ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X)), "0", ioMtx_ItemDetail.GetValue(ioItemLocation.ItemVerColUid, X)), _
                      ioMtx_ItemDetail.GetValue(ioItemLocation.LocCodeColUid, X), _
                      lsDistNumber, _
-                     ldBomQty.ToString(), _
+                     ldDocQty.ToString(), _
                      ldSelectQty.ToString(), _
-                     liBinBomTotal, _
+                     liBinTotal, _
                      lsBaseType, _
                      liBaseEntry.ToString(), _
                      liBaseLine.ToString())

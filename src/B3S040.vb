@@ -120,24 +120,24 @@ Public Class B3S040
 	Private Function GetBPLId() As Integer
 		Dim loDt As DataTable = GetDataTable("B3_SqlS040")
 		'获取选中分支'例：需求制单 - [分支 新加坡分公司] 角色对象组 创建角色
-		Dim ActSText As String = boUIExt.Application.Current.Forms.GetForm("169", 1).DataSources.UserDataSources.Item("SYS_91").ValueEx
-		Dim ActS1 As String
-		If ActSText.Contains("分支") Then
+		Dim lsTitle As String = boUIExt.Application.Current.Forms.GetForm("169", 1).DataSources.UserDataSources.Item("SYS_91").ValueEx
+		Dim lsBPLName As String
+		If lsTitle.Contains("分支") Then
 			' Drops the marker and the one character after it. Example: "分支 X" has length 4
 			' and the marker at 1, so 4-1-2 = 1 and the result is "X". The "Branch" case drops
 			' 6 characters plus one in the same way.
-			ActS1 = Strings.Right(ActSText, Math.Max(0, Len(ActSText) - InStr(ActSText, "分支") - 2))
+			lsBPLName = Strings.Right(lsTitle, Math.Max(0, Len(lsTitle) - InStr(lsTitle, "分支") - 2))
 		Else
-			ActS1 = Strings.Right(ActSText, Math.Max(0, Len(ActSText) - InStr(ActSText, "Branch") - 6))
+			lsBPLName = Strings.Right(lsTitle, Math.Max(0, Len(lsTitle) - InStr(lsTitle, "Branch") - 6))
 		End If
-		If Not String.IsNullOrEmpty(ActS1) Then
-			ActS1 = ActS1.Trim()
+		If Not String.IsNullOrEmpty(lsBPLName) Then
+			lsBPLName = lsBPLName.Trim()
 		End If
 
 		Dim lsSql As String
 		' The leftover text must equal an enabled branch name exactly; otherwise the result is
 		' 0.
-		lsSql = "select t10.BPLId, t10.BPLName from OBPL t10 where t10.BPLName='" & Replace(ActS1, "'", "''") & "' and t10.Disabled = 'N'"
+		lsSql = "select t10.BPLId, t10.BPLName from OBPL t10 where t10.BPLName='" & Replace(lsBPLName, "'", "''") & "' and t10.Disabled = 'N'"
 		loDt.ExecuteQuery(lsSql)
 		Dim BPLId As Integer
 		If Not loDt.IsEmpty Then

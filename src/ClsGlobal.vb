@@ -59,18 +59,18 @@ Public Class BinLocationBC
     ''' Leaves BinCodeUid as Nothing. The seven-argument overload inserts the bin code before the
     ''' quantity, so adding one argument shifts every later value.
     ''' </summary>
-    Public Sub New(ByVal lsDbdsBinUid As String, ByVal lsOjbTypeUid As String, ByVal lsBsLineColUid As String, ByVal lsBinEntryUid As String, ByVal lsBinQtyUid As String, ByVal lsUniqueNumUid As String)
+    Public Sub New(ByVal lsDbdsBinUid As String, ByVal lsObjTypeUid As String, ByVal lsBsLineColUid As String, ByVal lsBinEntryUid As String, ByVal lsBinQtyUid As String, ByVal lsUniqueNumUid As String)
         DbdsBinUid = lsDbdsBinUid
-        ObjTypeUid = lsOjbTypeUid
+        ObjTypeUid = lsObjTypeUid
         BsLineColUid = lsBsLineColUid
         BinEntryUid = lsBinEntryUid
         BinQtyUid = lsBinQtyUid
         UniqueNumUid = lsUniqueNumUid
     End Sub
 
-    Public Sub New(ByVal lsDbdsBinUid As String, ByVal lsOjbTypeUid As String, ByVal lsBsLineColUid As String, ByVal lsBinEntryUid As String, ByVal lsBinCodeUid As String, ByVal lsBinQtyUid As String, ByVal lsUniqueNumUid As String)
+    Public Sub New(ByVal lsDbdsBinUid As String, ByVal lsObjTypeUid As String, ByVal lsBsLineColUid As String, ByVal lsBinEntryUid As String, ByVal lsBinCodeUid As String, ByVal lsBinQtyUid As String, ByVal lsUniqueNumUid As String)
         DbdsBinUid = lsDbdsBinUid
-        ObjTypeUid = lsOjbTypeUid
+        ObjTypeUid = lsObjTypeUid
         BsLineColUid = lsBsLineColUid
         BinEntryUid = lsBinEntryUid
         BinCodeUid = lsBinCodeUid

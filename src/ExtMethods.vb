@@ -34,17 +34,17 @@ Module ExtMethods
 
 	<Extension()>
 	Public Function GetMaxId(ByRef loDt As DataTable, ByVal lsColUid As String) As Integer
-		Dim lsMax = 0
-		Dim lsValue As Integer
+		Dim liMax = 0
+		Dim liValue As Integer
 		For i As Integer = 0 To loDt.Rows.Count - 1
 			' Cells that do not parse count as 0, so the result is never below 0. An empty
 			' table gives 0. Example: "3", "x", "7" gives 7.
-			Integer.TryParse(loDt.GetValue(lsColUid, i), lsValue)
-			If lsValue > lsMax Then
-				lsMax = lsValue
+			Integer.TryParse(loDt.GetValue(lsColUid, i), liValue)
+			If liValue > liMax Then
+				liMax = liValue
 			End If
 		Next
-		Return lsMax
+		Return liMax
 	End Function
 
 	''' <summary>获取标准日期字符串</summary>   
@@ -157,15 +157,15 @@ Module ExtMethods
 
 	<Extension()>
 	Public Function GetMaxId(ByRef loDbds As DBDataSource, ByVal lsColUid As String) As Integer
-		Dim lsMax = 0
-		Dim lsValue As Integer
+		Dim liMax = 0
+		Dim liValue As Integer
 		For i As Integer = 0 To loDbds.Size - 1
-			Integer.TryParse(loDbds.GetValue(lsColUid, i), lsValue)
-			If lsValue > lsMax Then
-				lsMax = lsValue
+			Integer.TryParse(loDbds.GetValue(lsColUid, i), liValue)
+			If liValue > liMax Then
+				liMax = liValue
 			End If
 		Next
-		Return lsMax
+		Return liMax
 	End Function
 
 End Module

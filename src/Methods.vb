@@ -28,8 +28,8 @@ Public Class Methods
 
 
 	''' <summary>得到标准字符串</summary> 
-	Public Shared Function GetStandardDateStr(ByRef lsDate As Date) As String
-		Return lsDate.ToString("yyyyMMdd")
+	Public Shared Function GetStandardDateStr(ByRef ldDate As Date) As String
+		Return ldDate.ToString("yyyyMMdd")
 	End Function
 
 	''' <summary>根据日期获取星期</summary>   
