@@ -781,7 +781,6 @@ Partial Public Class B3S030
 		Dim tempMtx10 As boUIExt.Matrix         				'文档矩阵
 		Dim loDt_SqlBatch As boUIExt.DataTable      			'批次数量表
 		Dim loDt_SqlBin As boUIExt.DataTable        			'库位分配表
-		Dim loDt_Sql As boUIExt.DataTable
 		Dim tempNumPerMsr As Decimal
 		Dim tempBsType As String
 		Dim tempBaseEntry, tempBaseLine As Integer
@@ -795,7 +794,6 @@ Partial Public Class B3S030
 		Dim dtBin As boUIExt.DataTable
 		loDt_SqlBatch = GetDataTable("B3_SqlBtch")
 		loDt_SqlBin = GetDataTable("B3_SqlBin")
-		loDt_Sql = GetDataTable("B3_Sql")
 		lsSqlCheckBinBatch = String.Empty
 		' tempKey starts as the XML row template and is reused further down as the
 		' item-and-batch lookup key for tempActLoc.

@@ -711,7 +711,6 @@ Public NotInheritable Class B3S031
     '用于存储某个行和批次上面可用的分配数量，注意不是某个行上现在已选分配数量，ItemLine + "," + DistNumber
     Dim loSlBinAlloc As New SortedList(Of String, Decimal)
 
-    Dim loDt_Sql As DataTable = GetDataTable("B3_Sql")
 
     ' The form cannot work without the ItemLocation parameter supplied by the caller.
     If MyForm.Params.Contains("ItemLocation") Then
@@ -1082,7 +1081,6 @@ GoNext_Batch2:
     Dim liBsLine As Integer
     Dim lsItemVer As String
     Dim lsSql As String
-    Dim lsInsertStr As String
     Dim lsBsType As String
     Dim lsInsertStr_DBDS As String
     Dim lsType As String
@@ -1182,8 +1180,7 @@ GoNext_Batch2:
       End If
     Next
 
-    lsInsertStr = String.Format("exec B3_BtchBin_GetBatchItemDetailForSelect '{0}'", EscapeSql(lsSql))
-    Return lsInsertStr
+    Return String.Format("exec B3_BtchBin_GetBatchItemDetailForSelect '{0}'", EscapeSql(lsSql))
   End Function
 #End Region
 
@@ -1265,7 +1262,6 @@ GoNext_Batch2:
                         Dim lsBtchLocCode As String
                         Dim liBsEntry As Integer
                         Dim liBsLine As Integer
-                        Dim liIndexLine As Integer
                         Dim ldcQuantity As Decimal
 
                         Dim loSLCurrent As New SortedList(Of String, Decimal)
@@ -1277,7 +1273,6 @@ GoNext_Batch2:
                         lsType = ioMtx_10.GetValue("BaseType", liRow)
                         Integer.TryParse(ioMtx_10.GetValue("BaseEntry", liRow), liBsEntry)
                         Integer.TryParse(ioMtx_10.GetValue("BaseLine", liRow), liBsLine)
-                        Integer.TryParse(ioMtx_10.GetValue("ItemLine", liRow), liIndexLine)
 
                         If String.IsNullOrEmpty(lsItemVer) Then lsItemVer = "0"
                         ioDt_AvaBatch.Rows.Clear()
@@ -1394,8 +1389,6 @@ GoNext_Batch2:
 
     Dim lsColumnName As String
 
-    Dim loDt_Sql As DataTable
-    loDt_Sql = GetDataTable("B3_Sql")
     loRedundantRow = New List(Of Integer)
 
     MyForm.FreezeForm(Sub()
@@ -1556,7 +1549,6 @@ GoNext_Batch2:
     Dim liItemLine As Integer
     Dim ldcSelectQty As Decimal
 
-    Dim liSelectQty2 As Decimal
 
     Dim lsKey As String
 
@@ -1585,7 +1577,6 @@ GoNext_Batch2:
                           ioDt_SelectBtch.Rows.Offset = loSelect(liSel)
 
                           Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty"), ldcSelectQty)
-                          Decimal.TryParse(GetValueStr(ioDt_SelectBtch, "SelectQty2"), liSelectQty2)
                           lsDistNumber = GetValueStr(ioDt_SelectBtch, "DistNumber")
 
                           '在可选分配表中查找是否有同出库记录和批号的行，如果有，则更新已分配数量

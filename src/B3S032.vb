@@ -570,8 +570,6 @@ Public NotInheritable Class B3S032
 
         Dim loSortedBinQtyList As New SortedList(Of String, Decimal)
 
-        Dim ioSqlDt As DataTable
-        ioSqlDt = GetDataTable("B3_Sql")
 
         ' The ItemLocation parameter is required, and the dialog cannot open without it.
         If MyForm.Params.Contains("ItemLocation") Then
@@ -900,7 +898,6 @@ Public NotInheritable Class B3S032
         Dim lnNumPerMsr As Decimal
         Dim liTotalNum As Integer
         Dim lsItemVer As String
-        Dim lsKey As String
         Dim lsBaseType As String
         Dim liBaseEntry As Integer
         Dim liBaseLine As Integer
@@ -1006,9 +1003,7 @@ Public NotInheritable Class B3S032
             End If
         Next
 
-        lsKey = String.Format("exec B3_BtchBin_GetBatchItemDetailForCreate '{0}'", EscapeSql(lsSql))
-
-        Return lsKey
+        Return String.Format("exec B3_BtchBin_GetBatchItemDetailForCreate '{0}'", EscapeSql(lsSql))
     End Function
 
     Private Sub LoadCreatedBatch(ByVal liRow As Integer)
@@ -1246,7 +1241,6 @@ Public NotInheritable Class B3S032
         End If
 
         Dim loSqlDt As DataTable = GetDataTable("B3_Sql")
-        Dim loSqlBinDt As DataTable = GetDataTable("B3_SqlBin")
         For liIndex As Integer = 0 To ioDt_ItemDetail.Rows.Count - 1
             lsItemCode = ioDt_ItemDetail.GetValueStr("ItemCode", liIndex)
 

@@ -166,7 +166,6 @@ Public NotInheritable Class B3S033
         ' proceeds.
         If Not pVal.BeforeAction Then Return
 
-        Dim loSltIL As New SortedList(Of Integer, Decimal)
         ' Saves the shown line's picks first. Otherwise edits to the current line would be missing
         ' from ioDt_BinResult when it is written back.
         SaveSelectedBin(ioMtx_10.ActiveRow)
@@ -586,7 +585,7 @@ Label_End_For:
         Dim lsDistNumber As String = ioMtx_10.GetValue("DistNumber", liRow)
 
         If llItemLine > 0 Then
-            Dim lsWhere As String = "[ItemLine]=" & llItemLine.ToString() & " and [DistNumber]=""" & lsDistNumber.ToString() & """"
+            Dim lsWhere As String = "[ItemLine]=" & llItemLine.ToString() & " and [DistNumber]=""" & lsDistNumber & """"
             ioDt_BinResult.RemoveRecords(lsWhere)
 
             ioMtx_30.FlushToDataSource()

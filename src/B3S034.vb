@@ -720,7 +720,7 @@ Public NotInheritable Class B3S034
 
         ' Rows with no parsed item line (0) are never saved.
         If llItemLine > 0 Then
-            lsSql = "[ItemLine]=" & llItemLine.ToString() & " and [DistNumber]=""" & lsDistNumber.ToString() & """"
+            lsSql = "[ItemLine]=" & llItemLine.ToString() & " and [DistNumber]=""" & lsDistNumber & """"
             ' The active line and batch's results are replaced as a whole. Rows with a bin and
             ' positive quantity are copied back, and blank or zero rows are dropped.
             ioDt_BinResult.RemoveRecords(lsSql)

@@ -62,9 +62,7 @@ Module ExtMethods
 			If TypeOf lo Is DateTime Then
 				lsStr = CDate(lo).ToString("yyyyMMdd")
 			ElseIf TypeOf lo Is Decimal Then
-				Dim ldecimal As Decimal
-				ldecimal = Convert.ToDecimal(lo)
-				lsStr = Convert.ToString(ldecimal)
+				lsStr = Convert.ToString(lo)
 			Else
 				lsStr = CStr(lo)
 			End If
@@ -92,9 +90,7 @@ Module ExtMethods
 			If TypeOf lo Is DateTime Then
 				lsStr = CDate(lo).ToString("yyyyMMdd")
 			ElseIf TypeOf lo Is Decimal Then
-				Dim ldecimal As Decimal
-				ldecimal = Convert.ToDecimal(lo)
-				lsStr = Convert.ToString(ldecimal)
+				lsStr = Convert.ToString(lo)
 			Else
 				lsStr = CStr(lo)
 			End If
@@ -111,8 +107,6 @@ Module ExtMethods
 	<Extension()>
 	Public Sub CopyFromEx(ByRef loDt As DataTable, ByRef loDt_Source As DataTable, ByVal liStartRow As Integer, ByVal liRowCount As Integer, ByVal lbKeepData As Boolean)
 
-		'Item: Uid: value
-		Dim loItmUidAndorderSL As New SortedList(Of String, Integer)
 		Dim lsColumnUid As String
 
 		'清空行

@@ -107,9 +107,7 @@ Public Class Methods
 			If TypeOf loValue Is DateTime Then
 				lsStr = CDate(loValue).ToString("yyyyMMdd")
 			ElseIf TypeOf loValue Is Decimal Then
-				Dim ldecimal As Decimal
-				ldecimal = Convert.ToDecimal(loValue)
-				lsStr = Convert.ToString(ldecimal)
+				lsStr = Convert.ToString(loValue)
 			Else
 				lsStr = CStr(loValue)
 			End If
