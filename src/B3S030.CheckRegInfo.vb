@@ -2,7 +2,7 @@ Partial Public Class B3S030
 
 	''' <summary>
 	''' 检查注册的信息: rejects a registration that the rest of B3S030 cannot work with. The matrix and
-	''' its line columns are read by every job, the bin source by the refresh, the check and the
+	''' its line columns are read everywhere, the bin source by the refresh, the check and the
 	''' allocation; the batch source and the check button only where the check or the allocation runs.
 	''' </summary>
 	Private Sub CheckRegInfo(ByVal loItemLocation As B3070.ItemLocation)

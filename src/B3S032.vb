@@ -1412,11 +1412,11 @@ Public NotInheritable Class B3S032
 
         '不允许IC操作自动生成批次
         If ioItemLocation.FormOpType = B3_FormOpType.IC Then
-            ioMtx_20.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, boUIExt.BoModeVisualBehavior.mvb_False)
-            ioBtn_AutoCreate.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, boUIExt.BoModeVisualBehavior.mvb_False)
+            ioMtx_20.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, boUIExt.BoModeVisualBehavior.mvb_False)
+            ioBtn_AutoCreate.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, boUIExt.BoModeVisualBehavior.mvb_False)
         Else
-            ioMtx_20.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, boUIExt.BoModeVisualBehavior.mvb_True)
-            ioBtn_AutoCreate.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, 1, boUIExt.BoModeVisualBehavior.mvb_True)
+            ioMtx_20.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, boUIExt.BoModeVisualBehavior.mvb_True)
+            ioBtn_AutoCreate.Item.SetAutoManagedAttribute(BoAutoManagedAttr.ama_Editable, BoAutoFormMode.afm_Ok, boUIExt.BoModeVisualBehavior.mvb_True)
         End If
 
         '当行对应的物料管理仓位&物料启用BIN时，显示仓位分配字段
