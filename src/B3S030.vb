@@ -968,7 +968,7 @@ Partial Public Class B3S030
 		Dim lsItemCode, lsItemVer, lsLocCode As String          '行中物料代码，物料版本，仓库代码
 		Dim lsArr() As String                    				'分割key字符串的数组
 		Dim liRowSel As List(Of Integer)         				'选中的行
-		Dim new_iRow As Integer                     			'库位的新行
+		Dim iNewRow As Integer                     			'库位的新行
 		Dim tempQty, tempBinQty As Decimal          			'库位小于批次数量，临时分配数量
 		Dim dbdsBin As boUIExt.DBDataSource        				'库位表io
 		Dim dtBin As boUIExt.DataTable
@@ -996,33 +996,33 @@ Partial Public Class B3S030
 			
 			' Bin rows are appended, so the new row is the last one.
 			DbDtMethods.InsertRecord(dbdsBin, dtBin, DbDtMethods.GetSize(dbdsBin, dtBin))
-			new_iRow = DbDtMethods.GetSize(dbdsBin, dtBin) - 1
-			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemLineColUid, new_iRow, liItemLine)
-			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.BinEntryUid, new_iRow, loDt_SqlBin.GetValue("BinEntry", liRowSel(0)))
-			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.DistNumberColUid, new_iRow, lsDistNumber)
-			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ObjTypeColUid, new_iRow, lsObjType)
+			iNewRow = DbDtMethods.GetSize(dbdsBin, dtBin) - 1
+			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemLineColUid, iNewRow, liItemLine)
+			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.BinEntryUid, iNewRow, loDt_SqlBin.GetValue("BinEntry", liRowSel(0)))
+			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.DistNumberColUid, iNewRow, lsDistNumber)
+			DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ObjTypeColUid, iNewRow, lsObjType)
 			If Not String.IsNullOrEmpty(loItemLocation.BinLocation.BinCodeUid) Then
-				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.BinCodeUid, new_iRow, loDt_SqlBin.GetValue("BinCode", liRowSel(0)))
+				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.BinCodeUid, iNewRow, loDt_SqlBin.GetValue("BinCode", liRowSel(0)))
 			End If
 			If String.IsNullOrEmpty(loItemLocation.BinLocation.ItemCodeColUid) = False Then
-				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemCodeColUid, new_iRow, lsItemCode)
+				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemCodeColUid, iNewRow, lsItemCode)
 			End If
 			If String.IsNullOrEmpty(loItemLocation.BinLocation.ItemVerColUid) = False Then
-				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemVerColUid, new_iRow, lsItemVer)
+				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.ItemVerColUid, iNewRow, lsItemVer)
 			End If
 			If String.IsNullOrEmpty(loItemLocation.BinLocation.LocCodeColUid) = False Then
-				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.LocCodeColUid, new_iRow, lsLocCode)
+				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.LocCodeColUid, iNewRow, lsLocCode)
 			End If
 			' Example: 5 is needed and the first bin holds 3. The new row gets 3, that bin
 			' drops to 0 and 2 is still needed. If the next bin holds 7, the new row gets 2
 			' and that bin keeps 5.
 			If tempQty >= tempBinQty Then                                 'batch置0，Bin分配
-				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.QuantityColUid, new_iRow, tempBinQty.ToString)
+				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.QuantityColUid, iNewRow, tempBinQty.ToString)
 				loDt_SqlBin.SetValue("Quantity", liRowSel(0), "0")
 				tempQty = tempQty - tempBinQty
 				liRowSel.RemoveAt(0)           '移除第一个
 			Else
-				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.QuantityColUid, new_iRow, tempQty.ToString)
+				DbDtMethods.SetValue(dbdsBin, dtBin, loItemLocation.BinLocation.QuantityColUid, iNewRow, tempQty.ToString)
 				loDt_SqlBin.SetValue("Quantity", liRowSel(0), Convert.ToString(tempBinQty - tempQty))
 				tempQty = 0
 			End If
